@@ -1,0 +1,2 @@
+Partial Public Class veresiyelimit
+End Class
