@@ -17,8 +17,6 @@ Public Class AnaSayfa
     ''' Without Auto, this Declare marshals strings as ANSI, matching the A entry point. The read
     ''' below uses Auto instead.
     ''' </summary>
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
 
 
     ''' <summary>

@@ -6,17 +6,7 @@ Public Class CariKartKayit
     Implements IDisposable
     Private disposedValue As Boolean
 
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, _
-                                           ByVal lpKeyname As String, _
-                                           ByVal lpString As String, _
-                                           ByVal lpFileName As String) As Integer
 
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileString" (ByVal lpAppName As String, _
-                                            ByVal lpKeyName As String, _
-                                            ByVal lpDefault As String, _
-                                            ByVal lpReturnedString As StringBuilder, _
-                                            ByVal nSize As Integer, _
-                                            ByVal lpFileName As String) As Integer
 
     Protected Overridable Sub Dispose(disposing As Boolean)
         If Not disposedValue Then
@@ -52,6 +42,7 @@ Public Class CariKartKayit
     Private Shared Function SqlTirnak(ByVal deger As String) As String
         Return Replace(deger, "'", "''")
     End Function
+    <System.Web.Services.WebMethod()>
     Function g(ByVal datasettex As String) As String
         Dim cn As New SqlConnection
         Dim cmd As New SqlCommand

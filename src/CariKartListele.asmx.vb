@@ -13,19 +13,7 @@ Imports System.Text
 Public Class CariKartListele
     Implements IDisposable
 
-    Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (
-    ByVal lpApplicationname As String,
-    ByVal lpKeyname As String,
-    ByVal lpString As String,
-    ByVal lpFileName As String) As Integer
 
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" (
-    ByVal lpAppName As String,
-    ByVal lpKeyName As String,
-    ByVal lpDefault As String,
-    ByVal lpReturnedString As Text.StringBuilder,
-    ByVal nSize As Integer,
-    ByVal lpFileName As String) As Integer
 
     Public Shared Function ReadINI(ByVal iSection As String,
     ByVal iKeyName As String, ByVal iFileName As String)
@@ -46,6 +34,7 @@ Public Class CariKartListele
 
         End Try
     End Sub
+    <WebMethod()>
     Public Function CariListesi(ByVal where As String) As String
 
         Dim sqlobj As New SqlConnection

@@ -14,15 +14,6 @@ Imports System.Globalization
 
 Public Class Cariacikhesaplimit
     Inherits System.Web.UI.Page
-    <System.Runtime.InteropServices.DllImport("kernel32", EntryPoint:="WritePrivateProfileStringA", _
-        SetLastError:=True, CharSet:=System.Runtime.InteropServices.CharSet.Ansi, _
-        ExactSpelling:=True)> _
-    Public Shared Function WritePrivateProfileString(ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    End Function
-    <System.Runtime.InteropServices.DllImport("kernel32", EntryPoint:="GetPrivateProfileString", _
-       SetLastError:=True, CharSet:=System.Runtime.InteropServices.CharSet.Auto)> _
-    Public Shared Function GetPrivateProfileString(ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
-    End Function
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Function GetVersion() As String

@@ -9,11 +9,7 @@ Public Class Fiyatdegisim
     Inherits System.Web.UI.Page
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
 
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, _
-                                ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, _
-                                ByVal nSize As Int32, ByVal lpFileName As String) As Int32
     Function GetVersion() As String
 
         Dim thisAssembly As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()

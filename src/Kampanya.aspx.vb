@@ -22,19 +22,7 @@ Imports Newtonsoft.Json.Linq
 Public Class Kampanya
     Inherits System.Web.UI.Page
 
-    Public Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (
-              ByVal lpApplicationname As String,
-              ByVal lpKeyname As String,
-              ByVal lpString As String,
-              ByVal lpFileName As String) As Int32
 
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (
-        ByVal lpAppName As String,
-        ByVal lpKeyName As String,
-        ByVal lpDefault As String,
-        ByVal lpReturnedString As System.Text.StringBuilder,
-        ByVal nSize As Integer,
-        ByVal lpFileName As String) As Integer
 
     Public Shared DataRefres As Integer = 0 'Datalar sayfada yüklendi mi?
     Public Shared versiyon As String = ""

@@ -13,19 +13,7 @@ Imports System.Runtime.InteropServices
 
 Public Class Logo_mukellefkontrol
     Implements IDisposable
-    Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (
-    ByVal lpApplicationname As String,
-    ByVal lpKeyname As String,
-    ByVal lpString As String,
-    ByVal lpFileName As String) As Integer
 
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" (
-    ByVal lpAppName As String,
-    ByVal lpKeyName As String,
-    ByVal lpDefault As String,
-    ByVal lpReturnedString As Text.StringBuilder,
-    ByVal nSize As Integer,
-    ByVal lpFileName As String) As Integer
 
     Public Shared Function ReadINI(ByVal iSection As String,
     ByVal iKeyName As String, ByVal iFileName As String)
@@ -48,6 +36,7 @@ Public Class Logo_mukellefkontrol
         End Try
     End Sub
 
+    <WebMethod()>
     Public Function elogomukellef(ByVal VKN As String) As String
 
         Dim donus As String
@@ -93,7 +82,7 @@ Public Class Logo_mukellefkontrol
                 GoTo DEVAM
             End If
 
-            result = postbox.GetValidateGIBUser("", args)
+            result = postbox.GetValidateGIBUser(sessionid, args)
 
             For Each line As String In result.outputList
                 If line.IndexOf("LOGINFLAG=") > -1 Then

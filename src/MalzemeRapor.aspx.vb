@@ -333,7 +333,5 @@ Public Class MalzemeRapor
         ' exist.
         File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", System.Environment.NewLine & log)
     End Sub
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Int32
 
 End Class

@@ -21,13 +21,7 @@ Public Class Posservis
     Public Shared WithEvents scClient2 As WebSocket4Net.WebSocket
     Public Shared WithEvents scClient3 As WebSocket4Net.WebSocket
 
-    Public Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (
-                                           ByVal lpApplicationname As String,
-                                           ByVal lpKeyname As String,
-                                           ByVal lpString As String,
-                                           ByVal lpFileName As String) As Integer
 
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
 
     Public Shared DataRefres As Integer = 0
     Public Shared progressvalue As String = ""

@@ -12,11 +12,6 @@ Imports WebSocket4Net
 ''' </summary>
 Public Class Raporlama
     Inherits System.Web.UI.Page
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String,
-   ByVal lpKeyname As String,
-   ByVal lpString As String,
-   ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileString" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Shared by every request, and zero until a web method has read the setting.
     ''' </summary>

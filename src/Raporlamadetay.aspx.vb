@@ -13,8 +13,6 @@ Imports System.Collections.Generic
 
 Public Class Raporlamadetay
     Inherits System.Web.UI.Page
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Shared fields are common to all requests. The last call's value wins.
     ''' </summary>

@@ -3,8 +3,6 @@ Imports Newtonsoft.Json
 
 Public Class SatisRaporu
     Inherits System.Web.UI.Page
-    Public Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileString" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Converts "1.234,56" to "1234.56": dots are removed as thousand separators, then the comma
     ''' becomes the decimal point. If the result cannot be converted to Double, "0" is returned.

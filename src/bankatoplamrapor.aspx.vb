@@ -9,8 +9,6 @@ Imports System.Diagnostics
 
 Public Class bankatoplamrapor
     Inherits System.Web.UI.Page
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Shared fields are common to every request in the application, not kept per page.
     ''' </summary>

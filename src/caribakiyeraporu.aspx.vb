@@ -18,12 +18,10 @@ Imports System.Runtime.Serialization.Formatters
 ''' </summary>
 Public Class caribakiyeraporu
     Inherits System.Web.UI.Page
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
     ''' <summary>
     ''' Declared Auto, so strings are marshalled as the platform's default character set. The call
     ''' returns the number of characters copied into the buffer.
     ''' </summary>
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Public Function GetVersion() As String

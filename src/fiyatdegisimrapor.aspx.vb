@@ -22,19 +22,7 @@ Public Class Fiyatdegisimrapor
     ''' The Ansi alias converts strings to the system code page before they reach the file, so
     ''' values outside that code page do not survive a write.
     ''' </summary>
-    Public Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (
-        ByVal lpApplicationname As String,
-        ByVal lpKeyname As String,
-        ByVal lpString As String,
-        ByVal lpFileName As String) As Integer
 
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (
-        ByVal lpAppName As String,
-        ByVal lpKeyName As String,
-        ByVal lpDefault As String,
-        ByVal lpReturnedString As StringBuilder,
-        ByVal nSize As Integer,
-        ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' This reads the file version of the compiled web assembly, not the assembly version
     ''' attribute.

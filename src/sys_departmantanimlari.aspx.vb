@@ -15,8 +15,6 @@ Public Class sys_departmantanimlari
     Inherits System.Web.UI.Page
 
     Private dataservispath As String = ""
-    Public Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Function GetVersion() As String

@@ -12,8 +12,6 @@ Imports System.Web
 Public Class sys_geneltanimlar
     Inherits System.Web.UI.Page
 
-    Public Declare Ansi Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
-    Public Declare Auto Function GetPrivateProfileString Lib "kernel32" Alias "GetPrivateProfileString" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Integer, ByVal lpFileName As String) As Integer 'buda int ti.
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Private Shared dataservispath As String = ""

@@ -22,19 +22,11 @@ Public Class sys_yonetimbaglanti
 
 
     'WritePrivateProfileString
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
     'GetPrivateProfileString
-    Declare Auto Function GetPrivateProfileString _
-    Lib "kernel32" (ByVal lpAppName As String,
-    lpKeyName As String,
-    lpDefault As String,
-    lpReturnedString As System.Text.StringBuilder,
-    ByVal nSize As Int32,
-    lpFileName As String) As Int32
 
     Function GetVersion() As String
         Dim assembly = System.Reflection.Assembly.GetExecutingAssembly()
-        Dim fileVersionInfo = FileVersionInfo.GetVersionInfo(assembly.Location)
+        Dim fileVersionInfo = System.Diagnostics.FileVersionInfo.GetVersionInfo(assembly.Location)
         Return fileVersionInfo.FileVersion
     End Function
 

@@ -6,7 +6,6 @@ Imports System.IO
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web
-Imports System.String
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Net.Mail
@@ -17,8 +16,6 @@ Imports System.Globalization
 
 Public Class veresiyelimit
     Inherits System.Web.UI.Page
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationname As String, ByVal lpKeyname As String, ByVal lpString As String, ByVal lpFileName As String) As Int32
-    Declare Auto Function GetPrivateProfileString Lib "kernel32" (ByVal lpAppName As String, ByVal lpKeyName As String, ByVal lpDefault As String, ByVal lpReturnedString As System.Text.StringBuilder, ByVal nSize As Int32, ByVal lpFileName As String) As Int32
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Public Function GetVersion() As String

@@ -1,0 +1,73 @@
+#!/usr/bin/env bash
+# Starts VelreRio on this machine: builds what is missing, starts PostgreSQL and the stand-ins of stubs/
+# on 127.0.0.1, fastcgi-mono-server4 with the application in src/ and nginx in front of it.
+# Running it again restarts the host and starts what is not running.
+set -e
+root=$(cd "$(dirname "$0")" && pwd)
+run=$root/run
+mkdir -p "$run" "$root/DataServer"
+port=${VELRERIO_PORT:-8080}
+
+listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
+wait_for() { for _ in $(seq 1 120); do listening "$1" && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
+
+# Build
+[ -f "$root/src/bin/VelreRio.dll" ] || dotnet build "$root/src/VelreRio.vbproj" -nologo -v q
+for p in sqlserver velmerixservis elogo; do
+    if [ -f "$root/stubs/$p/$p.vbproj" ] && [ ! -f "$root/stubs/$p/bin/$p.dll" ]; then
+        dotnet build "$root/stubs/$p/$p.vbproj" -nologo -v q -o "$root/stubs/$p/bin"
+    fi
+done
+
+# PostgreSQL, under which the SQL Server stand-in keeps its databases
+pg_ctlcluster 15 main start 2>/dev/null || true
+su postgres -c "psql -qtAc \"SELECT 1 FROM pg_roles WHERE rolname='root'\"" | grep -q 1 ||
+    su postgres -c "psql -qc 'CREATE ROLE root SUPERUSER LOGIN'"
+psql -d postgres -qtAc "SELECT 1 FROM pg_database WHERE datname='sqlserver'" | grep -q 1 || createdb sqlserver
+psql -d sqlserver -qc "CREATE EXTENSION IF NOT EXISTS citext" 2>/dev/null
+
+# SQL Server stand-in on 127.0.0.1:1433
+if [ -f "$root/stubs/sqlserver/bin/sqlserver.dll" ] && ! listening 1433; then
+    (cd "$root/stubs/sqlserver" && nohup dotnet bin/sqlserver.dll sqlserver.ini > "$run/sqlserver.log" 2>&1 &)
+    wait_for 1433
+fi
+
+# POS-side service and e-invoice service stand-ins
+if [ -f "$root/stubs/velmerixservis/bin/velmerixservis.dll" ] && ! listening 37880; then
+    nohup dotnet "$root/stubs/velmerixservis/bin/velmerixservis.dll" "$root/src/setting.ini" > "$run/velmerixservis.log" 2>&1 &
+fi
+if [ -f "$root/stubs/elogo/bin/elogo.dll" ] && ! listening 8091; then
+    (cd "$root/stubs/elogo" && nohup dotnet bin/elogo.dll > "$run/elogo.log" 2>&1 &)
+fi
+
+# The ASP.NET host: fastcgi-mono-server4 with stubs/vbnc as Mono's VB compiler, nginx in front
+[ -f "$run/fastcgi.pid" ] && kill "$(cat "$run/fastcgi.pid")" 2>/dev/null && sleep 1
+PATH="$root/stubs/vbnc:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$root/src" \
+    /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
+echo $! > "$run/fastcgi.pid"
+cat > "$run/nginx.conf" <<CONF
+daemon on;
+pid $run/nginx.pid;
+error_log $run/nginx-error.log;
+events {}
+http {
+    access_log off;
+    client_max_body_size 50m;
+    server {
+        listen 127.0.0.1:$port;
+        root $root/src;
+        location / {
+            fastcgi_pass 127.0.0.1:9000;
+            include /etc/nginx/fastcgi_params;
+            fastcgi_param PATH_INFO "";
+            fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
+            fastcgi_read_timeout 600;
+        }
+    }
+}
+CONF
+[ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null && sleep 0.5
+nginx -c "$run/nginx.conf"
+wait_for 9000
+wait_for "$port"
+echo "VelreRio: http://127.0.0.1:$port/sys_yonetimbaglanti.aspx"
