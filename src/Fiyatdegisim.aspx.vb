@@ -653,7 +653,7 @@ Public Class Fiyatdegisim
 
 
                     If sitemssearch1 <> "" Then sitemssearch1 = sitemssearch1 & ")"
-                    itemsSIRALAMA = sitemssearch1.Replace("#COLUMN#", "NAME") & sitemssearch1.Replace("#COLUMN#", "CODE").Replace("AND", "OR")
+                    itemsSIRALAMA = sitemssearch1.Replace("#COLUMN#", "NAME").TrimEnd(")"c) & sitemssearch1.Replace("#COLUMN#", "CODE").Replace("AND (", "OR ")
                 End If
             End If
 
@@ -1032,6 +1032,7 @@ Public Class Fiyatdegisim
             sorgu.ExecuteNonQuery()
         Else
             sorgu.Connection = baglanti
+            donenDeger = "(Error): Fiyatlar kaydedilemedi, işlem geri alındı."
             sorgu.CommandText = "ROLLBACK TRANSACTION"
             sorgu.ExecuteNonQuery()
         End If
@@ -1110,6 +1111,7 @@ Public Class Fiyatdegisim
                                                                                        ,'0'
                                                                                        ,'" & row("LOGICALREF").ToString() & "'
                                                                                        ,'0'
+                                                                                       ,''
                                                                                        ,'" & row("ISYERINO").ToString() & "'
                                                                                        ,'" & row("STREF").ToString() & "'
                                                                                        ,'" & row("BIRIMREF").ToString() & "'

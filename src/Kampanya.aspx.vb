@@ -517,7 +517,7 @@ Public Class Kampanya
                     aranacak = aranacak + ")"
                 End If
 
-                wstr = aranacak.Replace("#COLUMN#", "NAME") + aranacak.Replace("#COLUMN#", "CODE").Replace("AND", "OR")
+                wstr = aranacak.Replace("#COLUMN#", "NAME").TrimEnd(")"c) + aranacak.Replace("#COLUMN#", "CODE").Replace("AND (", "OR ")
             End If
 
             sqlcom.Connection = sqlConnection1

@@ -97,6 +97,7 @@ Public Class Raporlama
                 ' swallows it. Every later field then stays empty, so the filters built so far are
                 ' kept and the rest are dropped.
                 satistop_isyeri_val = Split(data, "<satistop_isyeri_val>")(1)
+                satistop_pos_val = Split(data, "<satistop_pos_val>")(1)
                 satistop_tarih1_val = Split(data, "<satistop_tarih1_val>")(1)
                 satistop_time1_val = Split(data, "<satistop_time1_val>")(1)
                 satistop_tarih2_val = Split(data, "<satistop_tarih2_val>")(1)
@@ -148,7 +149,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
                                 POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=1 AND TIP=3 " & wherequery & "
@@ -161,7 +162,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
 								POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=1 AND TIP=2 " & wherequery & "
@@ -174,7 +175,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
 								POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=1 AND TIP=4 " & wherequery & "
@@ -187,7 +188,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
 								POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=1 AND TIP=8 " & wherequery & "
@@ -200,7 +201,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
 								POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=2 AND TIP IN(3) " & wherequery & "
@@ -213,7 +214,7 @@ Public Class Raporlama
                                 POSREF=THS.POSREF,
 								POSACK=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                 MAX(THS.POSREF) AS POSREF,
-                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:MM')) AS TARIH,
+                                MAX(FORMAT(THS.TARIH, 'dd.MM.yyyy HH:mm')) AS TARIH,
                                 ISNULL(SUM(THS.TUTAR),0) AS TUTAR
 								FROM TAHSILAT THS 
                                 WHERE FISTIP=2 AND TIP IN(2) " & wherequery & "
@@ -336,12 +337,12 @@ Public Class Raporlama
             If columnindex = "5" Then
                 sqlcmd.Connection = conn
                 ' The bank name comes from a table named by two ini values, as
-                ' "<logomaindatabase>..<firmano>_BANKACC". If either value is empty or wrong, the
+                ' "<logomaindatabase>..<sorgufirmali>_BANKACC". If either value is empty or wrong, the
                 ' query fails and the error string is returned. THS.ID>0 gives the appended " AND"
                 ' filters a condition to follow. Styles 104 and 8 make TARIH_ read "dd.mm.yyyy
                 ' hh:mi:ss".
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP IN(1,2,3,4) " & wherequery
@@ -353,7 +354,7 @@ Public Class Raporlama
             If columnindex = "6" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=2 AND THS.TIP IN(2,3) " & wherequery
@@ -367,7 +368,7 @@ Public Class Raporlama
             If columnindex = "7" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 " & wherequery
@@ -378,7 +379,7 @@ Public Class Raporlama
             If columnindex = "8" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP IN(3) " & wherequery
@@ -389,7 +390,7 @@ Public Class Raporlama
             If columnindex = "9" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP IN(2) " & wherequery
@@ -402,7 +403,7 @@ Public Class Raporlama
                 sqlcmd.Connection = conn
                 ' This column looks up CARDTYPE '1', while every other column looks up '5'.
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='1' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='1' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP IN(8) " & wherequery
@@ -413,7 +414,7 @@ Public Class Raporlama
             If columnindex = "11" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=2 AND THS.TIP IN(3) " & wherequery
@@ -424,7 +425,7 @@ Public Class Raporlama
             If columnindex = "12" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=2 AND THS.TIP IN(2) " & wherequery

@@ -90,6 +90,7 @@ Public Class Raporlamadetay
                 ' text between them. If any marker is missing, the index throws and the empty
                 ' Catch skips every filter below.
                 satistop_isyeri_val = Split(data, "<satistop_isyeri_val>")(1)
+                satistop_pos_val = Split(data, "<satistop_pos_val>")(1)
                 satistop_tarih1_val = Split(data, "<satistop_tarih1_val>")(1)
                 satistop_time1_val = Split(data, "<satistop_time1_val>")(1)
                 satistop_tarih2_val = Split(data, "<satistop_tarih2_val>")(1)

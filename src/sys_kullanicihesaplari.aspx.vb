@@ -262,7 +262,7 @@ Public Class sys_kullanicihesaplari
                     komut.ExecuteNonQuery()
 
                     komut.Connection = baglanti
-                    komut.CommandText = "INSERT INTO AYAR VALUES(@TIP,@VALUE)"
+                    komut.CommandText = "USE " & SQLdatabase & " INSERT INTO AYAR VALUES(@TIP,@VALUE)"
                     komut.Parameters.Clear()
                     komut.Parameters.AddWithValue("@TIP", "IYETKI_" & jdata("ID").ToString)
                     komut.Parameters.AddWithValue("@VALUE", jdata("IYETKI").ToString)
@@ -275,7 +275,7 @@ Public Class sys_kullanicihesaplari
                     komut.ExecuteNonQuery()
 
                     komut.Connection = baglanti
-                    komut.CommandText = "INSERT INTO AYAR VALUES(@TIP,@VALUE)"
+                    komut.CommandText = "USE " & SQLdatabase & " INSERT INTO AYAR VALUES(@TIP,@VALUE)"
                     komut.Parameters.Clear()
                     komut.Parameters.AddWithValue("@TIP", "ISYERI_" & jdata("ID").ToString)
                     komut.Parameters.AddWithValue("@VALUE", jdata("ISYERI").ToString)

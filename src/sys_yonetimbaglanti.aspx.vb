@@ -403,7 +403,7 @@ Public Class sys_yonetimbaglanti
 
                     logkayit("CREATE DATABASE: " & Err.Description)
                     hatamesaj = Err.Description
-                    Exit Try
+                    Throw
 
                 End Try
                 Try
@@ -414,16 +414,16 @@ Public Class sys_yonetimbaglanti
 
                     logkayit("CREATE DATABASE: " & Err.Description)
                     hatamesaj = Err.Description
-                    Exit Try
+                    Throw
 
                 End Try
+                WriteINI("SQL", "database", dataadi.Text, System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
                 rstdatabaseguncelle()
                 Try
                     sqlcon.Close()
                 Catch
                 End Try
                 hatamesaj = "Yeni Database Oluşturuldu, Velmerix Database Listesinden Seçim Yapabilirsiniz."
-                WriteINI("SQL", "database", dataadi.Text, System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
 
             End If
         Catch
