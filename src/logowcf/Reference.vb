@@ -334,4 +334,137 @@ Namespace logowcf
         End Sub
     End Class
     
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Runtime.Serialization", "4.0.0.0")>  _
+    <System.Runtime.Serialization.DataContractAttribute(Name:="LoginType", [Namespace]:="http://schemas.datacontract.org/2004/07/eFaturaWebService"),  _
+     System.SerializableAttribute,  _
+     System.Diagnostics.DebuggerStepThroughAttribute()>  _
+    Public Class LoginType
+        Inherits Object
+        Implements System.Runtime.Serialization.IExtensibleDataObject, System.ComponentModel.INotifyPropertyChanged
+        
+        <System.NonSerializedAttribute()>  _
+        Private extensionDataField As System.Runtime.Serialization.ExtensionDataObject
+        
+        <System.Runtime.Serialization.OptionalFieldAttribute()>  _
+        Private passWordField As String
+        
+        <System.Runtime.Serialization.OptionalFieldAttribute()>  _
+        Private userNameField As String
+        
+        <Global.System.ComponentModel.BrowsableAttribute(false)>  _
+        Public Property ExtensionData() As System.Runtime.Serialization.ExtensionDataObject Implements System.Runtime.Serialization.IExtensibleDataObject.ExtensionData
+            Get
+                Return Me.extensionDataField
+            End Get
+            Set
+                Me.extensionDataField = value
+            End Set
+        End Property
+        
+        <System.Runtime.Serialization.DataMemberAttribute()>  _
+        Public Property passWord() As String
+            Get
+                Return Me.passWordField
+            End Get
+            Set
+                If (Object.ReferenceEquals(Me.passWordField, value) <> true) Then
+                    Me.passWordField = value
+                    Me.RaisePropertyChanged("passWord")
+                End If
+            End Set
+        End Property
+        
+        <System.Runtime.Serialization.DataMemberAttribute()>  _
+        Public Property userName() As String
+            Get
+                Return Me.userNameField
+            End Get
+            Set
+                If (Object.ReferenceEquals(Me.userNameField, value) <> true) Then
+                    Me.userNameField = value
+                    Me.RaisePropertyChanged("userName")
+                End If
+            End Set
+        End Property
+        
+        Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+        
+        Protected Sub RaisePropertyChanged(ByVal propertyName As String)
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
+    End Class
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.Runtime.Serialization", "4.0.0.0")>  _
+    <System.Runtime.Serialization.DataContractAttribute(Name:="eFaturaWebServiceResultType", [Namespace]:="http://schemas.datacontract.org/2004/07/eFaturaWebService"),  _
+     System.SerializableAttribute,  _
+     System.Diagnostics.DebuggerStepThroughAttribute()>  _
+    Public Class eFaturaWebServiceResultType
+        Inherits Object
+        Implements System.Runtime.Serialization.IExtensibleDataObject, System.ComponentModel.INotifyPropertyChanged
+        
+        <System.NonSerializedAttribute()>  _
+        Private extensionDataField As System.Runtime.Serialization.ExtensionDataObject
+        
+        <System.Runtime.Serialization.OptionalFieldAttribute()>  _
+        Private outputListField() As String
+        
+        <Global.System.ComponentModel.BrowsableAttribute(false)>  _
+        Public Property ExtensionData() As System.Runtime.Serialization.ExtensionDataObject Implements System.Runtime.Serialization.IExtensibleDataObject.ExtensionData
+            Get
+                Return Me.extensionDataField
+            End Get
+            Set
+                Me.extensionDataField = value
+            End Set
+        End Property
+        
+        <System.Runtime.Serialization.DataMemberAttribute()>  _
+        Public Property outputList() As String()
+            Get
+                Return Me.outputListField
+            End Get
+            Set
+                If (Object.ReferenceEquals(Me.outputListField, value) <> true) Then
+                    Me.outputListField = value
+                    Me.RaisePropertyChanged("outputList")
+                End If
+            End Set
+        End Property
+        
+        Public Event PropertyChanged As System.ComponentModel.PropertyChangedEventHandler Implements System.ComponentModel.INotifyPropertyChanged.PropertyChanged
+        
+        Protected Sub RaisePropertyChanged(ByVal propertyName As String)
+            RaiseEvent PropertyChanged(Me, New System.ComponentModel.PropertyChangedEventArgs(propertyName))
+        End Sub
+    End Class
+    
+    <System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0"),  _
+     System.ServiceModel.ServiceContractAttribute(ConfigurationName:="logowcf.IPostBoxService")>  _
+    Public Interface IPostBoxService
+        
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IPostBoxService/Login", ReplyAction:="http://tempuri.org/IPostBoxService/LoginResponse")>  _
+        Function Login(<System.ServiceModel.MessageParameterAttribute(Name:="login")> ByVal login1 As LoginType, <System.Runtime.InteropServices.OutAttribute()> ByRef sessionID As String) As Boolean
+        
+        <System.ServiceModel.OperationContractAttribute(Action:="http://tempuri.org/IPostBoxService/GetValidateGIBUser", ReplyAction:="http://tempuri.org/IPostBoxService/GetValidateGIBUserResponse")>  _
+        Function GetValidateGIBUser(ByVal sessionID As String, ByVal paramList() As String) As eFaturaWebServiceResultType
+    End Interface
+    
+    <System.Diagnostics.DebuggerStepThroughAttribute(),  _
+     System.CodeDom.Compiler.GeneratedCodeAttribute("System.ServiceModel", "4.0.0.0")>  _
+    Partial Public Class PostBoxServiceClient
+        Inherits System.ServiceModel.ClientBase(Of IPostBoxService)
+        Implements IPostBoxService
+        
+        Public Sub New(ByVal endpointConfigurationName As String)
+            MyBase.New(endpointConfigurationName)
+        End Sub
+        
+        Public Function Login(ByVal login1 As LoginType, <System.Runtime.InteropServices.OutAttribute()> ByRef sessionID As String) As Boolean Implements IPostBoxService.Login
+            Return MyBase.Channel.Login(login1, sessionID)
+        End Function
+        
+        Public Function GetValidateGIBUser(ByVal sessionID As String, ByVal paramList() As String) As eFaturaWebServiceResultType Implements IPostBoxService.GetValidateGIBUser
+            Return MyBase.Channel.GetValidateGIBUser(sessionID, paramList)
+        End Function
+    End Class
 End Namespace

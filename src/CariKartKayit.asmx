@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="CariKartKayit.vb" Class="VelreRio.CariKartKayit" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="CariKartListele.asmx.vb" Class="VelreRio.CariKartListele" %>

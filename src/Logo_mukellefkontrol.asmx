@@ -1,0 +1,1 @@
+<%@ WebService Language="vb" CodeBehind="Logo_mukellefkontrol.asmx.vb" Class="VelreRio.Logo_mukellefkontrol" %>
