@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts VelreRio on this machine: builds what is missing, starts PostgreSQL and the stand-ins of stubs/
+# Starts VelreRio on this machine: builds it, starts PostgreSQL and the stand-ins of stubs/
 # on 127.0.0.1, fastcgi-mono-server4 with the application in src/ and nginx in front of it.
 # Running it again restarts the host and starts what is not running.
 set -e
@@ -11,16 +11,13 @@ port=${VELRERIO_PORT:-8080}
 listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 wait_for() { for _ in $(seq 1 120); do listening "$1" && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
-# Build
-[ -f "$root/src/bin/VelreRio.dll" ] || dotnet build "$root/src/VelreRio.vbproj" -nologo -v q
-for p in sqlserver velmerixservis elogo; do
-    if [ -f "$root/stubs/$p/$p.vbproj" ] && [ ! -f "$root/stubs/$p/bin/$p.dll" ]; then
-        dotnet build "$root/stubs/$p/$p.vbproj" -nologo -v q -o "$root/stubs/$p/bin"
-    fi
+# Build (incremental)
+for p in src/VelreRio stubs/sqlserver/sqlserver stubs/velmerixservis/velmerixservis stubs/elogo/elogo; do
+    dotnet build "$root/$p.vbproj" -nologo -v q -clp:ErrorsOnly
 done
 
 # PostgreSQL, under which the SQL Server stand-in keeps its databases
-pg_ctlcluster 15 main start 2>/dev/null || true
+pg_ctlcluster 15 main start > /dev/null 2>&1 || true
 su postgres -c "psql -qtAc \"SELECT 1 FROM pg_roles WHERE rolname='root'\"" | grep -q 1 ||
     su postgres -c "psql -qc 'CREATE ROLE root SUPERUSER LOGIN'"
 psql -d postgres -qtAc "SELECT 1 FROM pg_database WHERE datname='sqlserver'" | grep -q 1 || createdb sqlserver
@@ -28,16 +25,20 @@ psql -d sqlserver -qc "CREATE EXTENSION IF NOT EXISTS citext" 2>/dev/null
 
 # SQL Server stand-in on 127.0.0.1:1433
 if [ -f "$root/stubs/sqlserver/bin/sqlserver.dll" ] && ! listening 1433; then
-    (cd "$root/stubs/sqlserver" && nohup dotnet bin/sqlserver.dll sqlserver.ini > "$run/sqlserver.log" 2>&1 &)
+    (cd "$root/stubs/sqlserver" || exit; nohup dotnet bin/sqlserver.dll sqlserver.ini > "$run/sqlserver.log" 2>&1 < /dev/null &)
     wait_for 1433
 fi
+
+# The Logo ERP database stand-in, made once as LOGO
+[ -f "$root/stubs/sqlserver/bin/sqlserver.dll" ] &&
+    (cd "$root/stubs/sqlserver" && dotnet bin/sqlserver.dll sqlserver.ini --script LOGO "$root/stubs/logo/logo.sql")
 
 # POS-side service and e-invoice service stand-ins
 if [ -f "$root/stubs/velmerixservis/bin/velmerixservis.dll" ] && ! listening 37880; then
     nohup dotnet "$root/stubs/velmerixservis/bin/velmerixservis.dll" "$root/src/setting.ini" > "$run/velmerixservis.log" 2>&1 &
 fi
 if [ -f "$root/stubs/elogo/bin/elogo.dll" ] && ! listening 8091; then
-    (cd "$root/stubs/elogo" && nohup dotnet bin/elogo.dll > "$run/elogo.log" 2>&1 &)
+    (cd "$root/stubs/elogo" || exit; nohup dotnet bin/elogo.dll > "$run/elogo.log" 2>&1 < /dev/null &)
 fi
 
 # The ASP.NET host: fastcgi-mono-server4 with stubs/vbnc as Mono's VB compiler, nginx in front

@@ -118,9 +118,9 @@ Public Class sys_yonetimbaglanti
         Dim baslik As String = ReadINI("FIRMA", "FIRMA", System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
         unvantex.Text = baslik
 
-        If server <> "" Then servertex.Text = server
-        If user <> "" Then usertex.Text = user
-        If password <> "" Then paswordtex.Text = password
+        If server <> "" And Not IsPostBack Then servertex.Text = server
+        If user <> "" And Not IsPostBack Then usertex.Text = user
+        If password <> "" And Not IsPostBack Then paswordtex.Text = password
 
         logodatatex.Items.Clear()
         rposdatatex.Items.Clear()

@@ -90,9 +90,10 @@ Public Class Tarayici
         Return Html
     End Function
 
-    ''' <summary>Calls a page method as the page's script does and returns its "d".</summary>
-    Public Function Metot(sayfa As String, metotAdi As String, data As String) As String
-        Dim govde = New StringContent(Newtonsoft.Json.JsonConvert.SerializeObject(New With {.data = data}), Encoding.UTF8, "application/json")
+    ''' <summary>Calls a page method as the page's script does and returns its "d"; data Nothing for a method without one.</summary>
+    Public Function Metot(sayfa As String, metotAdi As String, Optional data As String = Nothing) As String
+        Dim json = If(data Is Nothing, "{}", Newtonsoft.Json.JsonConvert.SerializeObject(New With {.data = data}))
+        Dim govde = New StringContent(json, Encoding.UTF8, "application/json")
         Dim cevap = http.PostAsync(sayfa & "/" & metotAdi, govde).Result
         Dim metin = cevap.Content.ReadAsStringAsync().Result
         If Not cevap.IsSuccessStatusCode Then Throw New Exception(metotAdi & ": " & CInt(cevap.StatusCode) & " " & metin)
