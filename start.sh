@@ -1,19 +1,21 @@
 #!/usr/bin/env bash
 # Starts VelreRio on this machine: builds it, starts PostgreSQL and the stand-ins of stubs/
 # on 127.0.0.1, fastcgi-mono-server4 with the application in src/ and nginx in front of it.
-# Running it again restarts the host and starts what is not running.
+# Running it again starts what is not running and restarts the SQL Server stand-in when it was rebuilt.
 set -e
 root=$(cd "$(dirname "$0")" && pwd)
 run=$root/run
 mkdir -p "$run" "$root/DataServer"
-port=${VELRERIO_PORT:-8080}
+port=8080
+exec 9> "$run/start.lock"
+flock 9
 
 listening() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 wait_for() { for _ in $(seq 1 120); do listening "$1" && return 0; sleep 0.5; done; echo "port $1 did not open" >&2; return 1; }
 
 # Build (incremental)
 for p in src/VelreRio stubs/sqlserver/sqlserver stubs/velmerixservis/velmerixservis stubs/elogo/elogo; do
-    dotnet build "$root/$p.vbproj" -nologo -v q -clp:ErrorsOnly
+    dotnet build "$root/$p.vbproj" -nologo -v q > "$run/build.log" || { cat "$run/build.log"; exit 1; }
 done
 
 # PostgreSQL, under which the SQL Server stand-in keeps its databases
@@ -24,28 +26,34 @@ psql -d postgres -qtAc "SELECT 1 FROM pg_database WHERE datname='sqlserver'" | g
 psql -d sqlserver -qc "CREATE EXTENSION IF NOT EXISTS citext" 2>/dev/null
 
 # SQL Server stand-in on 127.0.0.1:1433
-if [ -f "$root/stubs/sqlserver/bin/sqlserver.dll" ] && ! listening 1433; then
-    (cd "$root/stubs/sqlserver" || exit; nohup dotnet bin/sqlserver.dll sqlserver.ini > "$run/sqlserver.log" 2>&1 < /dev/null &)
+stamp=$(stat -c %Y "$root/stubs/sqlserver/bin/sqlserver.dll")
+if [ "$stamp" != "$(cat "$run/sqlserver.stamp" 2>/dev/null)" ]; then
+    pkill -f "dotnet bin/sqlserver.dll" || true
+    pkill -f fastcgi-mono-server4 || true
+    while listening 1433 || listening 9000; do sleep 0.2; done
+fi
+if ! listening 1433; then
+    echo "$stamp" > "$run/sqlserver.stamp"
+    (cd "$root/stubs/sqlserver" || exit; nohup dotnet bin/sqlserver.dll sqlserver.ini > "$run/sqlserver.log" 2>&1 < /dev/null 9>&- &)
     wait_for 1433
 fi
 
 # The Logo ERP database stand-in, made once as LOGO
-[ -f "$root/stubs/sqlserver/bin/sqlserver.dll" ] &&
-    (cd "$root/stubs/sqlserver" && dotnet bin/sqlserver.dll sqlserver.ini --script LOGO "$root/stubs/logo/logo.sql")
+(cd "$root/stubs/sqlserver" && dotnet bin/sqlserver.dll sqlserver.ini --script LOGO "$root/stubs/logo/logo.sql")
 
 # POS-side service and e-invoice service stand-ins
-if [ -f "$root/stubs/velmerixservis/bin/velmerixservis.dll" ] && ! listening 37880; then
-    nohup dotnet "$root/stubs/velmerixservis/bin/velmerixservis.dll" "$root/src/setting.ini" > "$run/velmerixservis.log" 2>&1 &
+if ! listening 37880; then
+    nohup dotnet "$root/stubs/velmerixservis/bin/velmerixservis.dll" "$root/src/setting.ini" > "$run/velmerixservis.log" 2>&1 < /dev/null 9>&- &
 fi
-if [ -f "$root/stubs/elogo/bin/elogo.dll" ] && ! listening 8091; then
-    (cd "$root/stubs/elogo" || exit; nohup dotnet bin/elogo.dll > "$run/elogo.log" 2>&1 < /dev/null &)
+if ! listening 8091; then
+    (cd "$root/stubs/elogo" || exit; nohup dotnet bin/elogo.dll > "$run/elogo.log" 2>&1 < /dev/null 9>&- &)
 fi
 
 # The ASP.NET host: fastcgi-mono-server4 with stubs/vbnc as Mono's VB compiler, nginx in front
-[ -f "$run/fastcgi.pid" ] && kill "$(cat "$run/fastcgi.pid")" 2>/dev/null && sleep 1
-PATH="$root/stubs/vbnc:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$root/src" \
-    /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
-echo $! > "$run/fastcgi.pid"
+if ! listening 9000; then
+    PATH="$root/stubs/vbnc:$PATH" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$root/src" \
+        /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 < /dev/null 9>&- &
+fi
 cat > "$run/nginx.conf" <<CONF
 daemon on;
 pid $run/nginx.pid;
@@ -67,8 +75,7 @@ http {
     }
 }
 CONF
-[ -f "$run/nginx.pid" ] && kill "$(cat "$run/nginx.pid")" 2>/dev/null && sleep 0.5
-nginx -c "$run/nginx.conf"
+listening "$port" || nginx -c "$run/nginx.conf" 9>&-
 wait_for 9000
 wait_for "$port"
 echo "VelreRio: http://127.0.0.1:$port/sys_yonetimbaglanti.aspx"

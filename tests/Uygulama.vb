@@ -28,10 +28,10 @@ Public Class Uygulama
 
     Private Shared Function KokBul() As String
         Dim d = New DirectoryInfo(AppContext.BaseDirectory)
-        While Not File.Exists(Path.Combine(d.FullName, "start.sh"))
+        While d IsNot Nothing AndAlso Not File.Exists(Path.Combine(d.FullName, "start.sh"))
             d = d.Parent
         End While
-        Return d.FullName
+        Return If(d?.FullName, Environment.GetEnvironmentVariable("VELRERIO_ROOT"))
     End Function
 
     ''' <summary>Value of a key in setting.ini, read as text (sections and keys without case).</summary>

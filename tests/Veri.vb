@@ -52,8 +52,10 @@ Public Class Veri
 
     Private Shared hazir As Boolean
     Private Shared hata As Exception
-    Public Shared ReadOnly Rpos As String = "RPOS" & DateTime.Now.ToString("MMddHHmmss")
-    Public Shared ReadOnly Logo As String = "LOGO" & DateTime.Now.ToString("MMddHHmmss")
+    ' VELRERIO_HAZIR=1 keeps the databases that setting.ini names, already set up, instead of new ones.
+    Private Shared ReadOnly Mevcut As Boolean = Environment.GetEnvironmentVariable("VELRERIO_HAZIR") = "1"
+    Public Shared ReadOnly Rpos As String = If(Mevcut, Uygulama.AyarOku("SQL", "database"), "RPOS" & DateTime.Now.ToString("MMddHHmmss"))
+    Public Shared ReadOnly Logo As String = If(Mevcut, Uygulama.AyarOku("SQL", "logodatabase"), "LOGO" & DateTime.Now.ToString("MMddHHmmss"))
 
     ''' <summary>
     ''' Once per run: a Logo database, and an RPOS database created through the setup page with that Logo
@@ -61,7 +63,7 @@ Public Class Veri
     ''' </summary>
     Public Shared Sub Hazirla()
         If hata IsNot Nothing Then Throw hata
-        If hazir Then Return
+        If hazir OrElse Mevcut Then Return
         hata = New Exception("Kurulum yapılamadı")
         LogoOlustur(Logo)
         Dim t As New Tarayici()
