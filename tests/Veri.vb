@@ -16,20 +16,22 @@ Public Class Veri
         Return b
     End Function
 
+    Private Shared Function Komut(b As SqlConnection, sql As String, degerler() As Object) As SqlCommand
+        Dim k As New SqlCommand(sql, b)
+        For i = 0 To degerler.Length - 1
+            k.Parameters.AddWithValue("@p" & i, If(degerler(i), DBNull.Value))
+        Next
+        Return k
+    End Function
+
     Public Shared Function Calistir(database As String, sql As String, ParamArray degerler() As Object) As Integer
-        Using b = Baglanti(database), k As New SqlCommand(sql, b)
-            For i = 0 To degerler.Length - 1
-                k.Parameters.AddWithValue("@p" & i, If(degerler(i), DBNull.Value))
-            Next
+        Using b = Baglanti(database), k = Komut(b, sql, degerler)
             Return k.ExecuteNonQuery()
         End Using
     End Function
 
     Public Shared Function Tablo(database As String, sql As String, ParamArray degerler() As Object) As DataTable
-        Using b = Baglanti(database), k As New SqlCommand(sql, b)
-            For i = 0 To degerler.Length - 1
-                k.Parameters.AddWithValue("@p" & i, If(degerler(i), DBNull.Value))
-            Next
+        Using b = Baglanti(database), k = Komut(b, sql, degerler)
             Dim dt As New DataTable()
             Using a As New SqlDataAdapter(k)
                 a.Fill(dt)
