@@ -15,7 +15,7 @@ Cari adı: <input id="cariacktex" size="15" />
 </p>
 <p>
 Sektör: <select id="sektor_select"><option value="">Tümü</option></select>
-Risk limiti: <select id="risklimiti_select"><option value="">Tümü</option><option value="1">Limiti olan</option><option value="0">Limiti olmayan</option></select>
+Risk limiti: <select id="risklimiti_select"><option value="">Tümü</option><option value="1">Limiti olan</option><option value="0">Limiti sıfır olan</option></select>
 En az borç bakiyesi: <input id="caribakiye" size="8" value="0" />
 Sayfa boyu: <input id="sayfa" size="4" value="50" />
 <button type="button" onclick="getir(0)">Listele</button>
