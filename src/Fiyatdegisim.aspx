@@ -76,7 +76,7 @@ function faturaAra() {
 function kaydet() {
     var kuladi = V.val('KULADI');
     satirlar.forEach(function (r) { r.KULADI = kuladi; });
-    V.call('FiyatKaydet', JSON.stringify({ data: satirlar }), function (d) { V.ok(d); });
+    V.call('FiyatKaydet', JSON.stringify({ data: satirlar }), function (d) { if (V.ok(d)) { satirlar.length = 0; ciz(); } });
 }
 function kayitlariAl() {
     if (!confirm('Fiyat değişim geçmişi silinip eski kayıtlardan yeniden alınacak. Devam edilsin mi?')) return;

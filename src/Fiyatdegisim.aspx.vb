@@ -1069,7 +1069,9 @@ Public Class Fiyatdegisim
             Dim baglanti_kontrol As Boolean = False
             If baglanti.State = ConnectionState.Open Then
                 baglanti_kontrol = True
-
+                sorgu.Connection = baglanti
+                sorgu.CommandText = "Set DateFormat dmy"
+                sorgu.ExecuteNonQuery()
             Else
                 logkayit("Sql Bağlanmadı")
             End If
@@ -1116,11 +1118,11 @@ Public Class Fiyatdegisim
                                                                                        ,'" & row("STREF").ToString() & "'
                                                                                        ,'" & row("BIRIMREF").ToString() & "'
                                                                                        ,'" & row("BIRIM").ToString() & "'
-                                                                                       ,'" & row("ALISFIYAT").ToString() & "'
-                                                                                       ,'" & row("ESKIALISFIYAT").ToString() & "'
-                                                                                       ,'" & row("KARORAN").ToString() & "'
-                                                                                       ,'" & row("SATISFIYAT").ToString() & "'
-                                                                                       ,'" & row("ESKISATISFIYAT").ToString() & "'
+                                                                                       ,'" & rakamduzelt(row("ALISFIYAT").ToString()) & "'
+                                                                                       ,'" & rakamduzelt(row("ESKIALISFIYAT").ToString()) & "'
+                                                                                       ,'" & rakamduzelt(row("KARORAN").ToString()) & "'
+                                                                                       ,'" & rakamduzelt(row("SATISFIYAT").ToString()) & "'
+                                                                                       ,'" & rakamduzelt(row("ESKISATISFIYAT").ToString()) & "'
                                                                                        ,'0'); "
                 sorgu.ExecuteNonQuery()
 

@@ -343,13 +343,15 @@ Public Class TdsConnection
         End If
         r.U16()
         Dim prms As New List(Of SqlParam)
+        Dim notSupplied As String = Nothing   ' a parameter sent as "default" (SqlClient's Value Nothing)
         Try
             While r.Pos < p.Length
                 Dim b = p(r.Pos)
                 If b = &HFF OrElse b = &H80 Then Exit While
                 Dim name = r.Unicode(r.Byte())
-                r.Byte()
+                Dim flags = r.Byte()
                 prms.Add(ReadParam(r, name))
+                If (flags And 2) <> 0 AndAlso prms.Count > 2 AndAlso notSupplied Is Nothing Then notSupplied = name
             End While
         Catch ex As NotSupportedException
             WriteError(w, 50000, 16, ex.Message)
@@ -359,6 +361,14 @@ Public Class TdsConnection
         End Try
         If Not String.Equals(procName, "sp_executesql", StringComparison.OrdinalIgnoreCase) OrElse prms.Count = 0 Then
             WriteError(w, 2812, 16, "Could not find stored procedure '" & procName & "'.")
+            WriteDone(w, &HFE, DoneError, 0, 0)
+            SendMessage(w.ToArray())
+            Return
+        End If
+        If notSupplied IsNot Nothing Then
+            Dim decl = Convert.ToString(If(prms.Count > 1, prms(1).Value, ""))
+            WriteError(w, 8178, 16, "The parameterized query '" & If(decl.Length > 100, decl.Substring(0, 100), decl) &
+                       "' expects the parameter '" & notSupplied & "', which was not supplied.")
             WriteDone(w, &HFE, DoneError, 0, 0)
             SendMessage(w.ToArray())
             Return
