@@ -1243,7 +1243,9 @@ Public Class Fiyatdegisim
     End Sub
     'hataların log dosyasına yazıyoruz.
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Try
+            IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -659,8 +659,10 @@ Public Class Kampanya
     End Sub
 
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine & Environment.NewLine & log)
+        Try
+            System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine & Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 
 End Class

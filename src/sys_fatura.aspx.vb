@@ -45,8 +45,10 @@ Public Class sys_fatura
     End Sub
 
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt", Environment.NewLine + log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt", Environment.NewLine + log)
+        Catch
+        End Try
     End Sub
 
     Public Shared Function rakamvn(ByVal rakam As String) As String
