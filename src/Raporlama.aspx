@@ -75,6 +75,9 @@ function getir() {
 function detay(pos, columnindex) {
     var f = filtre(pos === '' ? V.val('pos') : pos);
     f.columnindex = columnindex;
+    // CellClickData matches the whole ISYR text, so it gets one chosen workplace's text or none.
+    var s = V.$('isyeri').selectedOptions;
+    f.satistop_isyeri_val = s.length === 1 ? s[0].textContent : '';
     V.call('CellClickData', V.tags(f), function (d) {
         var o = V.json(d); if (!o) return;
         V.table('detay', o.Table || [], { cols: ['TARIH_', 'POSACK_', 'ISYR', 'FISTIP', 'TIP', 'LFISNO', 'CARIREF', 'UNVAN', 'KKHSP', 'BANKA', 'TUTAR'] });

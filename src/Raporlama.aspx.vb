@@ -318,7 +318,7 @@ Public Class Raporlama
                     sqlcmd.Parameters.AddWithValue("@isyr", satistop_isyeri_val)
                 End If
                 If satistop_pos_val <> "" Then
-                    wherequery = " AND POSREF = @posref"
+                    wherequery = wherequery & " AND POSREF = @posref"
                     sqlcmd.Parameters.AddWithValue("@posref", satistop_pos_val)
                 End If
 
@@ -436,7 +436,7 @@ Public Class Raporlama
             If columnindex = "13" Then
                 sqlcmd.Connection = conn
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP IN(4) " & wherequery
@@ -449,7 +449,7 @@ Public Class Raporlama
                 sqlcmd.Connection = conn
                 ' This covers everything under FISTIP 1 that no other summary column totals.
                 sqlcmd.CommandText = "SELECT THS.*,
-                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & firmanumarasi & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
+                                        BANKA=(SELECT TOP 1 DEFINITION_ FROM " & logomaindatabase & ".." & sorgufirmali & "_BANKACC WHERE CARDTYPE='5' AND CODE=THS.KKHSP),
                                         POSACK_=(SELECT TOP 1 ACK FROM POSACK WHERE POSREF=THS.POSREF),
                                         TARIH_= CONVERT(varchar,THS.TARIH,104) + ' ' + CONVERT(varchar,THS.TARIH,8) 
                                          FROM TAHSILAT THS WHERE THS.ID>0 AND THS.FISTIP=1 AND THS.TIP NOT IN(2,3,4,8) " & wherequery
