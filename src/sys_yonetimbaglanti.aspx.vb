@@ -124,6 +124,8 @@ Public Class sys_yonetimbaglanti
 
         logodatatex.Items.Clear()
         rposdatatex.Items.Clear()
+        logodatatex.Items.Add("")
+        rposdatatex.Items.Add("")
 
 
         baglantiok.Visible = False

@@ -46,7 +46,7 @@ Public Class KurulumVeritabaniTestleri
 
         t.Gonder("!baglanbutton", "paswordtex", "yanlis")
         Assert.True(t.Gorunur("baglantierr"))
-        Assert.Empty(t.Secenekler("rposdatatex"))
+        Assert.Equal({""}, t.Secenekler("rposdatatex"))
         Assert.Equal(Veri.Sifre, Uygulama.AyarOku("SQL", "password"))
     End Sub
 
