@@ -314,7 +314,9 @@ cikis:
         Return cevap
     End Function
     Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\CariKartKayıt_log.txt", Environment.NewLine & log)
+        Try
+            System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\CariKartKayıt_log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -99,8 +99,10 @@ Public Class CariKartListele
     End Function
 
     Public Sub logkayit(log As String)
-        On Error Resume Next
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\CariKartListele_log.txt", Environment.NewLine & log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\CariKartListele_log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 
 #Region "IDisposable Support"

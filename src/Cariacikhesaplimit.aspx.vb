@@ -588,7 +588,9 @@ Public Class Cariacikhesaplimit
 
     End Sub
     Public Shared Sub logkayit(log As String)
-        On Error Resume Next
-        System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", System.Environment.NewLine & log)
+        Try
+            System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", System.Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -256,8 +256,10 @@ DEVAM:
     End Function
 
     Public Sub logkayit(log As String)
-        On Error Resume Next
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\mukellefkontrol_log.txt", Environment.NewLine & log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\mukellefkontrol_log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 
 

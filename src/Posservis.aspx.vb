@@ -442,10 +442,12 @@ Public Class Posservis
 
     Public Shared Sub logkayit(ByVal log As String)
 
-        On Error Resume Next
+        Try
 
-        File.AppendAllText(Web.HttpContext.Current.Server.MapPath("~") & "\Yonetim_Log.txt", Environment.NewLine & log)
+            File.AppendAllText(Web.HttpContext.Current.Server.MapPath("~") & "\Yonetim_Log.txt", Environment.NewLine & log)
 
+        Catch
+        End Try
     End Sub
 
 End Class

@@ -36,8 +36,10 @@ Public Class sys_poskasatanimlari
 
     End Sub
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\" & "Yonetim_Log.txt", Environment.NewLine & log)
+        Try
+            System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\" & "Yonetim_Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
     Public Shared Function rakamvn(ByVal rakam As String) As String
         Dim donusturulen As String = "0"

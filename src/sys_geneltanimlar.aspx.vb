@@ -39,8 +39,10 @@ Public Class sys_geneltanimlar
 
     End Sub
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt", Environment.NewLine + log)
+        Try
+            File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt", Environment.NewLine + log)
+        Catch
+        End Try
     End Sub
     Public Shared Function rakamvn(ByVal rakam As String) As String
         Dim data1 As String = "0"

@@ -36,9 +36,11 @@ Public Class sys_kullanicihesaplari
         End Try
     End Sub
     Public Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        Dim SpLOG As String = System.Web.HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt"
-        IO.File.AppendAllText(SpLOG, Environment.NewLine & log)
+        Try
+            Dim SpLOG As String = System.Web.HttpContext.Current.Server.MapPath("~") + "\Yonetim_Log.txt"
+            IO.File.AppendAllText(SpLOG, Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
     Public Shared Function rakamvn(rakam As String) As String
         Dim sonuc As String = "0"

@@ -519,8 +519,10 @@ Public Class veresiyelimit
         End Try
     End Sub
     Shared Sub logkayit(ByVal log As String)
-        On Error Resume Next
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 
 End Class
