@@ -315,4 +315,13 @@ Public Class CariLimitTestleri
         Assert.Equal(0.0, bakiye("0"))
         Assert.Equal(0.0, bakiye(""))
     End Sub
+
+    <Fact>
+    Public Sub EksikVeriliKararHataMesajiylaDoner()
+        Veri.Hazirla()
+        Dim cevap = New Tarayici().Metot(Veresiye, "kayitonay", "<ID>1<ID>")
+        Assert.StartsWith("(Error): ", cevap)
+        Assert.True(cevap.Length > "(Error): ".Length, cevap)
+    End Sub
+
 End Class

@@ -336,4 +336,10 @@ Public Class FiyatKampanyaTestleri
         Assert.DoesNotContain(kkod, JObject.Parse(t.Metot(KampanyaSayfa, "GetAllData", ""))("Table").Select(Function(r) r("KKOD").ToString()))
     End Sub
 
+    <Fact>
+    Public Sub HataliFaturaIstegiHataMetniyleDoner()
+        Veri.Hazirla()
+        Assert.StartsWith("(Error)", New Tarayici().Metot(Sayfa, "GetFaturaDetay", "<FATREF>x<FATREF>"))
+    End Sub
+
 End Class
