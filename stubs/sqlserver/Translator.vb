@@ -346,8 +346,6 @@ Friend Class Translator
             Case TypeOf st Is CreateTableStatement : Return CreateTable(CType(st, CreateTableStatement))
             Case TypeOf st Is AlterTableAddTableElementStatement : Return AlterAdd(CType(st, AlterTableAddTableElementStatement))
             Case TypeOf st Is AlterTableAlterColumnStatement : Return AlterColumn(CType(st, AlterTableAlterColumnStatement))
-            Case TypeOf st Is CreateViewStatement : Return CreateView(CType(st, CreateViewStatement))
-            Case TypeOf st Is CreateIndexStatement : Return CreateIndex(CType(st, CreateIndexStatement))
         End Select
         Throw Unsupported(st)
     End Function
@@ -626,40 +624,6 @@ Friend Class Translator
         End If
         If Not col.Identity Then sqls.Add(head & If(opt = AlterTableAlterColumnOption.NotNull, " SET NOT NULL", " DROP NOT NULL"))
         Return Ddl(String.Join(";" & vbLf, sqls))
-    End Function
-
-    Private Function CreateView(cv As CreateViewStatement) As List(Of PgStep)
-        Dim so = cv.SchemaObjectName
-        Dim name = so.BaseIdentifier.Value
-        Dim schema = SchemaFor(so)
-        If schema Is Nothing Then Throw New EngineException(2702, "Database '" & so.DatabaseIdentifier.Value & "' does not exist.")
-        If Sess.LoadTable(schema, name) IsNot Nothing Then Throw New EngineException(2714, "There is already an object named '" & name & "' in the database.")
-        Dim qr = Query(cv.SelectStatement.QueryExpression, Nothing)
-        If cv.Columns.Count > 0 Then
-            For i = 0 To Math.Min(cv.Columns.Count, qr.Cols.Count) - 1
-                qr.Cols(i).Name = cv.Columns(i).Value
-            Next
-        End If
-        Dim full = Q(schema) & "." & Q(name)
-        Dim sqls As New List(Of String) From {
-            "CREATE VIEW " & full & " (" & String.Join(", ", qr.Cols.Select(Function(c) Q(c.Name))) & ") AS " & qr.Sql,
-            "COMMENT ON VIEW " & full & " IS " & Quote(name)}
-        For Each c In qr.Cols
-            sqls.Add(ColComment(full, c.Name, c.Name, Nothing))
-        Next
-        Return Ddl(String.Join(";" & vbLf, sqls))
-    End Function
-
-    Private Function CreateIndex(ci As CreateIndexStatement) As List(Of PgStep)
-        Dim t = TableOf(ci.OnName)
-        Dim cols As New List(Of String)
-        For Each c In ci.Columns
-            Dim n = c.Column.MultiPartIdentifier.Identifiers.Last().Value
-            Dim col = t.Find(n)
-            If col Is Nothing Then Throw New EngineException(1911, "Column name '" & n & "' does not exist in the target table or view.")
-            cols.Add(Q(col.Pg) & If(c.SortOrder = SortOrder.Descending, " DESC", ""))
-        Next
-        Return Ddl("CREATE " & If(ci.Unique, "UNIQUE ", "") & "INDEX ON " & t.Full & " (" & String.Join(", ", cols) & ")")
     End Function
 
     ' ---------------------------------------------------------------- queries
