@@ -210,12 +210,10 @@ Public Class AnaSayfa
             ' sqlComm holds no parameters yet, because the first query's parameters went to the
             ' adapter's own command.
             sqlComm.Connection = mySqlConnection
-            ' The start date is always 1 January of the current year, whatever <genel_tarihyil>
-            ' holds, and there is no upper bound.
             sqlComm.CommandText = "SELECT FIS.ID, MONTH(FIS.TARIH) AS MONTH, FIS.POSREF,
                                     POS=(SELECT ACK FROM POSACK WHERE POSREF=FIS.POSREF) , 
                                     MIKTARTOPLAM=ISNULL((SELECT ISNULL(SUM(MIKTAR),0) FROM FATDETAY WHERE FATFISREF=FIS.ID),0) 
-                                    FROM FATFIS FIS WHERE FIS.DRM>0 AND FIS.TARIH >='01.01." & Now.Year & "'" & genel_isyeri_where & " ORDER BY MONTH(FIS.TARIH),FIS.POSREF ASC"
+                                    FROM FATFIS FIS WHERE FIS.DRM>0 AND YEAR(FIS.TARIH)=@genel_tarihyil" & genel_isyeri_where & " ORDER BY MONTH(FIS.TARIH),FIS.POSREF ASC"
             For Each parametre As KeyValuePair(Of String, String) In sqlParametreler
                 sqlComm.Parameters.AddWithValue(parametre.Key, parametre.Value)
             Next

@@ -1093,7 +1093,7 @@ Public Class Fiyatdegisim
                                         PRC.GAINMARGIN AS KARORAN,
                                         PRC.RECDATE AS TARIH,
                                         BIRIMREF=(SELECT LOGICALREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL WHERE MAINUNIT='1' AND UNITSETREF =(SELECT UNITSETREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS WHERE LOGICALREF= PRC.STREF)),
-                                        BIRIM=(SELECT LOGICALREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL WHERE MAINUNIT='1' AND UNITSETREF =(SELECT UNITSETREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS WHERE LOGICALREF= PRC.STREF)) 
+                                        BIRIM=(SELECT CODE FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL WHERE MAINUNIT='1' AND UNITSETREF =(SELECT UNITSETREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS WHERE LOGICALREF= PRC.STREF)) 
                                         FROM " & iLOGOdatabase & "..LK_010_PRCLIST PRC  WHERE PRC.LISTPRICE>0 "
 
             Dim da As New SqlDataAdapter(sorgu.CommandText, baglanti)

@@ -259,6 +259,7 @@ Public Class FiyatKampanyaTestleri
         Dim r = Gecmis(m).Rows.Cast(Of DataRow).Single()
         Assert.Equal(New Date(2031, 3, 13, 14, 20, 0), CDate(r("TARIH")))
         Assert.Equal(m.BirimRef, CInt(r("BIRIMREF")))
+        Assert.Equal("ADET", r("BIRIM").ToString())
         Assert.Equal(3, CInt(r("ISYRNO")))
         Assert.Equal({7.5, 7.0, 23.3, 9.25, 9.0}, {"ALFIYAT", "ALFIYATESKI", "KARORAN", "SATFIYAT", "SATFIYATESKI"}.Select(Function(k) CDbl(r(k))))
         Dim satir = Getir(t, kod:=m.Kod)(0)

@@ -151,6 +151,7 @@ Public Class RaporTestleri
         Satir(Fis("R5A4", Zaman(3, 14, 12, 0), 501, 40), 1, "R5M1", 5, 40)
         Satir(Fis("R5A5", Zaman(3, 14, 13, 0), 500, 999, drm:=0), 1, "R5M1", 100, 999)
         Fis("R5A6", Zaman(3, 14, 14, 0), 502, 7)
+        Satir(Fis("R5A7", New Date(2031, 3, 14, 10, 0, 0), 500, 30), 1, "R5M1", 8, 30)
 
         Dim o = Cagir(New Tarayici(), "AnaSayfa.aspx", "GetAllData",
                       Etiket("genel_isyeri", "'550','551'", "genel_tarihyil", "2030", "tarih1_val", "14.03.2030", "gunluk_isyeri", "'550'"))
