@@ -281,4 +281,17 @@ Public Class PosTestleri
         Next
         Assert.True(say() > once, "servisrestart iletilmedi")
     End Sub
+
+    <Fact>
+    Public Sub ServisDurumuAyardakiServisinSureciniIzler()
+        Dim t As New Tarayici()
+        Assert.Equal("Servis çalışıyor", t.Metot(Servis, "serviskontrolGEt", ""))
+        Dim ayar = File.ReadAllText(Uygulama.Ayar)
+        Try
+            File.AppendAllText(Uygulama.Ayar, vbLf & "[Service]" & vbLf & "ServiceName=P8YokServis" & vbLf)
+            Assert.Equal("Servis çalışmıyor", t.Metot(Servis, "serviskontrolGEt", ""))
+        Finally
+            File.WriteAllText(Uygulama.Ayar, ayar)
+        End Try
+    End Sub
 End Class
