@@ -60,8 +60,7 @@ Public Class AnaSayfa
 
             ' An empty or non-numeric value throws here, and DataRefres keeps its previous value.
             ' Seconds become milliseconds, so 30 gives 30000.
-            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
-            DataRefres = DataRefres * 1000
+            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini") * 1000
         Catch
 
         End Try
@@ -345,7 +344,10 @@ Public Class AnaSayfa
     ''' </summary>
     Public Shared Sub logkayit(ByVal log As String)
 
-        System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        Try
+            System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        Catch
+        End Try
 
     End Sub
 

@@ -83,7 +83,7 @@ Public Class CariKartListele
 
         Catch
             logkayit("CariKartListele: " & Err.GetException.StackTrace)
-            xml &= "<err>" & Err.Description & "<err>"
+            xml &= "<err>" & System.Security.SecurityElement.Escape(Err.Description) & "</err>"
         End Try
 
         Try

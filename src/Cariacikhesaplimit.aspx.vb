@@ -265,7 +265,7 @@ Public Class Cariacikhesaplimit
 
             jsonresult = jsonresult2
 
-        Catch ex As SqlException
+        Catch ex As Exception
             logkayit("(Error): " & ex.StackTrace & System.Environment.NewLine & ex.Message & System.Environment.NewLine & ex.InnerException?.StackTrace & System.Environment.NewLine & ex.Source)
             jsonresult = "(Error): " & ex.StackTrace
         End Try
@@ -484,7 +484,7 @@ Public Class Cariacikhesaplimit
             jsonresult = jsonresult2
 
 
-        Catch ex As SqlException
+        Catch ex As Exception
             logkayit("(Error): " & ex.StackTrace & System.Environment.NewLine & ex.Message & System.Environment.NewLine & ex.InnerException?.StackTrace & System.Environment.NewLine & ex.Source)
             jsonresult = "(Error): " & ex.StackTrace
         End Try

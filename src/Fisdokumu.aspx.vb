@@ -64,7 +64,7 @@ Public Class Fisdokumu
             register = jsonText
         Catch ex As Exception
             logkayit("(Error): " & Err.Description)
-            Return "(Error): " & Err.Description
+            register = "(Error): " & Err.Description
         End Try
         Try
             sqlConnection1.Close()
@@ -77,6 +77,7 @@ Public Class Fisdokumu
     <WebMethod()>
     Public Shared Function GetAllData(ByVal data As String) As String
         Dim register As String = ""
+        Dim urlparam_faturano As String = HttpUtility.ParseQueryString(If(HttpContext.Current.Request.UrlReferrer?.Query, ""))("faturano")
         Dim SQL_Server As String = ReadINI("SQL", "server", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
         Dim SQL_User As String = ReadINI("SQL", "user", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
         Dim SQL_Password As String = ReadINI("SQL", "password", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
@@ -84,8 +85,7 @@ Public Class Fisdokumu
         Dim SQL_Logodatabase As String = ReadINI("SQL", "logodatabase", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
 
         Try
-            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
-            DataRefres = DataRefres * 1000
+            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini") * 1000
         Catch
         End Try
 
@@ -179,6 +179,7 @@ Public Class Fisdokumu
                     End If
                 End While
                 reader.Close()
+                If cariref_liste = "" Then cariref_liste = "-1"
 
                 If tur_select_val = "cari" Then
                     Filtre = Filtre & " AND CARIREF NOT IN(" & cariref_liste & ")"
@@ -243,7 +244,7 @@ Public Class Fisdokumu
 
         Catch ex As Exception
             logkayit("(Error): " & Err.Description)
-            Return "(Error): " & Err.Description
+            register = "(Error): " & Err.Description
         End Try
         Try
             sqlConnection1.Close()
@@ -298,6 +299,9 @@ Public Class Fisdokumu
 
     End Sub
     Public Shared Sub logkayit(ByVal log As String)
-        IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Try
+            IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -293,7 +293,7 @@ Public Class Fiyatdegisim
 
             donenDeger = JsonConvert.SerializeObject(dtMalzeme)
 
-        Catch ex As SqlException
+        Catch ex As Exception
             logkayit("(Error) GetAllData: " & Err.GetException().StackTrace.ToString() & Environment.NewLine & ex.StackTrace.ToString())
             donenDeger = "(Error) GetAllData: " & Err.GetException().StackTrace.ToString()
         End Try
@@ -491,7 +491,7 @@ Public Class Fiyatdegisim
                 sorgu.Parameters.AddWithValue("@fatref", itemsref)
                 sorgusonuc = sorgu.ExecuteReader()
                 While (sorgusonuc.Read)
-                    itemline.Add(sorgusonuc("STOCKREF").ToString & "-" & sorgusonuc("SONALISBIRIMFIYAT").ToString & "-" & sorgusonuc("LOGICALREF").ToString & "-" & sorgusonuc("FISNO").ToString)
+                    itemline.Add(sorgusonuc("STOCKREF").ToString & vbTab & sorgusonuc("SONALISBIRIMFIYAT").ToString & vbTab & sorgusonuc("LOGICALREF").ToString & vbTab & sorgusonuc("FISNO").ToString)
                 End While
                 sorgusonuc.Close()
             End If
@@ -509,11 +509,11 @@ Public Class Fiyatdegisim
                                 BIRIM=UNIT.CODE,
                                 FISTUR='1',
                                 FISREF=@fatref,
-                                FISNO='" & p.Split("-")(3) & "',
+                                FISNO='" & p.Split(vbTab)(3) & "',
                                 TARIH = ISNULL((SELECT TOP 1 CONVERT(varchar,TARIH,104) + ' ' + CONVERT(varchar,TARIH,8) AS TARIH FROM " & iSQLdatabase & "..FIYATDEGISIM WHERE DRM=0 AND MALZEMEREF=ITEM.LOGICALREF AND BIRIMREF=UNIT.LOGICALREF ORDER BY TARIH DESC),''),
                                 DEGISIMID = ISNULL((SELECT TOP 1 ISNULL(ID, 0) As DEGISIMID FROM " & iSQLdatabase & "..FIYATDEGISIM WHERE DRM=0 And MALZEMEREF=ITEM.LOGICALREF And BIRIMREF=UNIT.LOGICALREF ORDER BY TARIH DESC),0),
-                                LINEREF='" & p.Split("-")(2) & "',
-                                ALFIYAT='" & p.Split("-")(1) & "',
+                                LINEREF='" & p.Split(vbTab)(2) & "',
+                                ALFIYAT='" & p.Split(vbTab)(1) & "',
                                 ALFIYATESKI=ISNULL((SELECT TOP 1 ISNULL(ALFIYATESKI,0) FROM " & iSQLdatabase & "..FIYATDEGISIM WHERE DRM=0 AND MALZEMEREF=ITEM.LOGICALREF AND BIRIMREF=UNIT.LOGICALREF ORDER BY TARIH DESC),0),
                                 KARORAN=ISNULL((SELECT TOP 1 ISNULL(KARORAN,0) FROM " & iSQLdatabase & "..FIYATDEGISIM WHERE DRM=0 AND MALZEMEREF=ITEM.LOGICALREF AND BIRIMREF=UNIT.LOGICALREF ORDER BY TARIH DESC),0),
                                 SATFIYAT=0,
@@ -523,7 +523,7 @@ Public Class Fiyatdegisim
                                 USERREF=0  
                                 FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS ITEM 
                                 LEFT OUTER JOIN " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL UNIT ON (ITEM.UNITSETREF = UNIT.UNITSETREF AND MAINUNIT=1) 
-                                WHERE ITEM.CARDTYPE<>22 AND ITEM.ACTIVE=0 AND ITEM.LOGICALREF ='" & p.Split("-")(0) & "'"
+                                WHERE ITEM.CARDTYPE<>22 AND ITEM.ACTIVE=0 AND ITEM.LOGICALREF ='" & p.Split(vbTab)(0) & "'"
                 sorgu.Parameters.Clear()
                 sorgu.Parameters.AddWithValue("@fatref", itemsref)
                 sorgusonuc = sorgu.ExecuteReader()
@@ -1034,7 +1034,10 @@ Public Class Fiyatdegisim
             sorgu.Connection = baglanti
             donenDeger = "(Error): Fiyatlar kaydedilemedi, işlem geri alındı."
             sorgu.CommandText = "ROLLBACK TRANSACTION"
-            sorgu.ExecuteNonQuery()
+            Try
+                sorgu.ExecuteNonQuery()
+            Catch
+            End Try
         End If
         Try
             baglanti.Close()
@@ -1094,13 +1097,14 @@ Public Class Fiyatdegisim
                                         PRC.RECDATE AS TARIH,
                                         BIRIMREF=(SELECT LOGICALREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL WHERE MAINUNIT='1' AND UNITSETREF =(SELECT UNITSETREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS WHERE LOGICALREF= PRC.STREF)),
                                         BIRIM=(SELECT CODE FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_UNITSETL WHERE MAINUNIT='1' AND UNITSETREF =(SELECT UNITSETREF FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI & "_ITEMS WHERE LOGICALREF= PRC.STREF)) 
-                                        FROM " & iLOGOdatabase & "..LK_010_PRCLIST PRC  WHERE PRC.LISTPRICE>0 "
+                                        FROM " & iLOGOdatabase & ".." & iSORGUFIRMALI.Replace("LG_", "LK_") & "_PRCLIST PRC  WHERE PRC.LISTPRICE>0 "
 
             Dim da As New SqlDataAdapter(sorgu.CommandText, baglanti)
             da.Fill(dt)
 
             Dim TARIH As String = Now.Day.ToString("00") & "." & Now.Month.ToString("00") & "." & Now.Year & " " & Now.Hour.ToString("00") & ":" & Now.Minute.ToString("00")
             sorgu.Connection = baglanti
+            sorgu.Transaction = baglanti.BeginTransaction()
             sorgu.CommandText = "DELETE FROM " & iSQLdatabase & "..FIYATDEGISIM"
             sorgu.ExecuteNonQuery()
             For Each row As DataRow In dt.Tables(0).Rows
@@ -1127,6 +1131,7 @@ Public Class Fiyatdegisim
                 sorgu.ExecuteNonQuery()
 
             Next
+            sorgu.Transaction.Commit()
             sDonen = "ok"
         Catch ex As Exception
             logkayit("(Error): " & Err.GetException().StackTrace.ToString())

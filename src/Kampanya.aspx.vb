@@ -165,7 +165,7 @@ Public Class Kampanya
             da.Fill(ds)
             Dim json As String = JsonConvert.SerializeObject(ds)
             data2 = json
-        Catch ex As SqlException
+        Catch ex As Exception
             logkayit("(Error) GetAllData: " & Err.GetException().StackTrace.ToString() & Environment.NewLine & ex.StackTrace.ToString())
             data2 = "(Error) GetAllData: " & Err.GetException().StackTrace.ToString()
         End Try
@@ -322,6 +322,7 @@ Public Class Kampanya
             logkayit(data)
 
             Dim dataObject As JObject = JObject.Parse(data)
+            sqlcom.Transaction = sqlConnection1.BeginTransaction()
 
             For Each item1 As JToken In dataObject("data")
                 Dim dataObjectdata As JObject = JObject.Parse(JsonConvert.SerializeObject(item1))
@@ -402,9 +403,10 @@ Public Class Kampanya
                     sqlcom.ExecuteNonQuery()
                 Next
             Next
+            sqlcom.Transaction.Commit()
 
             data2 = "ok"
-        Catch ex As SqlException
+        Catch ex As Exception
             logkayit("(Error) GetAllData: " & Err.GetException().StackTrace.ToString() & Environment.NewLine & ex.StackTrace.ToString())
             data2 = "(Error) GetAllData: " & Err.GetException().StackTrace.ToString()
         End Try

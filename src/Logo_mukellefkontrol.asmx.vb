@@ -76,9 +76,11 @@ Public Class Logo_mukellefkontrol
             userDetail.userName = "YOUR_USERNAME"
             userDetail.passWord = "YOUR_PASSWORD"
             Dim login As Boolean = postbox.Login(userDetail, sessionid)
+            loginpostboxService.Close()
 
             If Not login Then
                 donus &= "<err>Login Failed<err>"
+                postbox.Close()
                 GoTo DEVAM
             End If
 
@@ -107,6 +109,7 @@ Public Class Logo_mukellefkontrol
 
 
             Next
+            postbox.Close()
         Catch
             logkayit("GetValidateGIBUser: " & Err.Description)
             donus &= "<err>" & Err.Description & "<err>"

@@ -331,7 +331,10 @@ Public Class MalzemeRapor
     Public Shared Sub logkayit(ByVal log As String)
         ' Each entry starts with a new line. The file is created at the site root if it does not
         ' exist.
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", System.Environment.NewLine & log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", System.Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 
 End Class

@@ -71,6 +71,7 @@ Public Class Posservis
                 IpPort = "37880"
             End If
 
+            If scClient IsNot Nothing Then scClient.Close()
             scClient = New WebSocket4Net.WebSocket("ws://" & IpValue & ":" & IpPort)
             scClient.Open()
 
@@ -147,6 +148,7 @@ Public Class Posservis
                 IpPort = "37880"
             End If
 
+            If scClient2 IsNot Nothing Then scClient2.Close()
             scClient2 = New WebSocket4Net.WebSocket("ws://" & IpValue & ":" & IpPort)
             scClient2.Open()
 
@@ -200,6 +202,7 @@ Public Class Posservis
                 IpPort = "37880"
             End If
 
+            If scClient3 IsNot Nothing Then scClient3.Close()
             scClient3 = New WebSocket4Net.WebSocket("ws://" & IpValue & ":" & IpPort)
             scClient3.Open()
 
@@ -222,21 +225,22 @@ Public Class Posservis
 
         On Error Resume Next
 
-        Dim servisobj As New ServiceProcess.ServiceController
-        Dim servisname As String = ReadINI("Service", "ServiceName", Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
-        If servisname = "" Then
-            servisname = "VelmerixServis"
-        End If
-
-        servisobj.ServiceName = servisname
-
-        If servisobj.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) Or servisobj.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
-            Return "Servis çalışmıyor"
-        ElseIf servisobj.Status = ServiceProcess.ServiceControllerStatus.Running Then
-            If servisobj.CanStop = True Then
-                Return "Servis çalışıyor"
+        Using servisobj As New ServiceProcess.ServiceController
+            Dim servisname As String = ReadINI("Service", "ServiceName", Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
+            If servisname = "" Then
+                servisname = "VelmerixServis"
             End If
-        End If
+
+            servisobj.ServiceName = servisname
+
+            If servisobj.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) Or servisobj.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
+                Return "Servis çalışmıyor"
+            ElseIf servisobj.Status = ServiceProcess.ServiceControllerStatus.Running Then
+                If servisobj.CanStop = True Then
+                    Return "Servis çalışıyor"
+                End If
+            End If
+        End Using
 
         Return ""
 
@@ -444,7 +448,7 @@ Public Class Posservis
 
         Try
 
-            File.AppendAllText(Web.HttpContext.Current.Server.MapPath("~") & "\Yonetim_Log.txt", Environment.NewLine & log)
+            File.AppendAllText(Web.HttpRuntime.AppDomainAppPath & "\Yonetim_Log.txt", Environment.NewLine & log)
 
         Catch
         End Try

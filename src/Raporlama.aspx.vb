@@ -56,8 +56,7 @@ Public Class Raporlama
             ' The ini gives seconds and the shared field holds milliseconds, so saniye=30 gives
             ' 30000. A missing or non-numeric value makes CInt throw, which leaves the previous
             ' value in place.
-            DataRefres = CInt(ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") + "\setting.ini"))
-            DataRefres = DataRefres * 1000
+            DataRefres = CInt(ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") + "\setting.ini")) * 1000
         Catch
         End Try
 
@@ -103,11 +102,21 @@ Public Class Raporlama
                 satistop_tarih2_val = Split(data, "<satistop_tarih2_val>")(1)
                 satistop_time2_val = Split(data, "<satistop_time2_val>")(1)
 
-                ' The list goes into the SQL text as it comes and is compared with the first three
-                ' characters of ISYR. A value holding anything other than word characters,
-                ' apostrophes, commas and spaces adds no workplace filter at all.
-                If satistop_isyeri_val <> "" AndAlso Text.RegularExpressions.Regex.IsMatch(satistop_isyeri_val, "^[\w', ]*$") Then wherequery = wherequery & " AND LEFT(ISYR,3) IN(" & satistop_isyeri_val & ")"
-                If satistop_pos_val <> "" Then wherequery = wherequery & " AND POSREF ='" & satistop_pos_val & "'"
+                ' Each workplace of the list is bound as a parameter, without its quotes, and is compared
+                ' with the first three characters of ISYR. A value holding anything other than word
+                ' characters, apostrophes, commas and spaces adds no workplace filter at all.
+                If satistop_isyeri_val <> "" AndAlso Text.RegularExpressions.Regex.IsMatch(satistop_isyeri_val, "^[\w', ]*$") Then
+                    Dim isyeri_liste As New List(Of String)
+                    For Each parca As String In satistop_isyeri_val.Split(","c)
+                        isyeri_liste.Add("@isyr" & isyeri_liste.Count)
+                        sqlcmd.Parameters.AddWithValue(isyeri_liste.Last, parca.Trim().Trim("'"c))
+                    Next
+                    wherequery = wherequery & " AND LEFT(ISYR,3) IN(" & String.Join(",", isyeri_liste) & ")"
+                End If
+                If satistop_pos_val <> "" Then
+                    wherequery = wherequery & " AND POSREF = @posref"
+                    sqlcmd.Parameters.AddWithValue("@posref", satistop_pos_val)
+                End If
 
                 ' The date range applies only when all four parts are present; otherwise the
                 ' totals cover every date.
@@ -227,7 +236,7 @@ Public Class Raporlama
             adapter.Fill(datalogolib)
 
             Dim serializedresult As String = Newtonsoft.Json.JsonConvert.SerializeObject(datalogolib)
-            Return serializedresult
+            rtnstr = serializedresult
 
 
         Catch ex As Exception
@@ -242,7 +251,6 @@ Public Class Raporlama
         End Try
 
 
-        ' Only reached after an exception, because the success path returns from inside the Try.
         Return rtnstr
     End Function
 
@@ -267,8 +275,7 @@ Public Class Raporlama
         Dim sorgufirmalidonemliwiev As String = ReadINI("SQL", "sorgufirmalidonemliwiev", HttpContext.Current.Server.MapPath("~") + "\setting.ini")
 
         Try
-            DataRefres = CInt(ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") + "\setting.ini"))
-            DataRefres = DataRefres * 1000
+            DataRefres = CInt(ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") + "\setting.ini")) * 1000
         Catch
         End Try
 
@@ -458,7 +465,7 @@ Public Class Raporlama
             End If
 
             Dim serializedresult As String = Newtonsoft.Json.JsonConvert.SerializeObject(datalogolib)
-            Return serializedresult
+            rtnstr = serializedresult
 
 
         Catch ex As Exception
@@ -533,10 +540,12 @@ Public Class Raporlama
 
     End Sub
     Public Shared Sub logkayit(ByVal log As String)
-        ' Each entry is preceded by a newline, so the file begins with an empty line. Exceptions
-        ' from the write are not caught here. One raised while logging inside a Catch escapes the
-        ' web method.
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        ' Each entry is preceded by a newline, so the file begins with an empty line. A failed
+        ' write is ignored, so the report is answered all the same.
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        Catch
+        End Try
     End Sub
 
 End Class

@@ -51,10 +51,9 @@ Public Class Raporlamadetay
 
         Try
             ' ReadINI returns a string, converted here. Example: saniye=30 gives 30000 ms. Empty
-            ' or non-numeric text throws and leaves the old value. A value too large to multiply
-            ' by 1000 keeps the unscaled seconds.
-            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini")
-            DataRefres = DataRefres * 1000
+            ' or non-numeric text throws and leaves the old value. So does a value too large to
+            ' multiply by 1000.
+            DataRefres = ReadINI("DataRefres", "saniye", HttpContext.Current.Server.MapPath("~") & "\setting.ini") * 1000
         Catch
         End Try
         Dim cn As New SqlConnection
@@ -261,9 +260,12 @@ Public Class Raporlamadetay
         End Try
     End Sub
     ''' <summary>
-    ''' Each entry is preceded by a newline. Write errors are not caught here and reach the caller.
+    ''' Each entry is preceded by a newline. A failed write is ignored.
     ''' </summary>
     Public Shared Sub logkayit(ByVal log As String)
-        File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Try
+            File.AppendAllText(HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

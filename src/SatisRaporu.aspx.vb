@@ -53,11 +53,14 @@ Public Class SatisRaporu
         End Try
     End Sub
     ''' <summary>
-    ''' Each entry is preceded by a newline in Log.txt at the application root. Exceptions from the
-    ''' write are not caught here.
+    ''' Each entry is preceded by a newline in Log.txt at the application root. A failed write is
+    ''' ignored.
     ''' </summary>
     Public Shared Sub logkayit(log As String)
-        System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine & log)
+        Try
+            System.IO.File.AppendAllText(HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
     ''' <summary>
     ''' Shared fields are shared by every request in the application domain. versiyon is overwritten

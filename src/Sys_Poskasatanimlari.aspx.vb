@@ -254,6 +254,7 @@ Public Class sys_poskasatanimlari
 
         Catch
             logkayit("Pos Tanımları Kaydet: " & Err.GetException.StackTrace)
+            Sqlcon.Close()
             Return "Error: " & Err.GetException.StackTrace
         End Try
         Try
@@ -283,6 +284,7 @@ Public Class sys_poskasatanimlari
             If Sqlcon.State = ConnectionState.Open Then
 
                 Sqlcom.Connection = Sqlcon
+                Sqlcom.Transaction = Sqlcon.BeginTransaction()
                 Sqlcom.CommandText = "USE " & SqlDatabase & " DELETE FROM POSACK"
                 Sqlcom.ExecuteNonQuery()
 
@@ -293,11 +295,13 @@ Public Class sys_poskasatanimlari
                     SqlParametreEkle(Sqlcom, prop("POSREF").ToString, prop("ACK").ToString, prop("ACTIVE").ToString)
                     Sqlcom.ExecuteNonQuery()
                 Next
+                Sqlcom.Transaction.Commit()
 
             End If
 
         Catch
             logkayit("KaydetPoslist: " & Err.GetException.StackTrace)
+            Sqlcon.Close()
             Return "Error: " & Err.GetException.StackTrace
         End Try
         Try
@@ -345,6 +349,7 @@ Public Class sys_poskasatanimlari
 
         Catch
             logkayit("KaydetPoslist: " & Err.GetException.StackTrace)
+            Sqlcon.Close()
             Return "Error: " & Err.GetException.StackTrace
         End Try
         Try
@@ -393,6 +398,7 @@ Public Class sys_poskasatanimlari
                         adt10.TableMappings.Add("Table", "POSAYAR")
                         adt10.TableMappings.Add("Table1", "POSUSER")
                         adt10.TableMappings.Add("Table2", "POSACK")
+                        ds.Clear()
                         adt10.Fill(ds)
                         adt10.Dispose()
 
@@ -453,6 +459,7 @@ Public Class sys_poskasatanimlari
 
         Catch
             logkayit("KaydetPoslist: " & Err.GetException.StackTrace)
+            Sqlcon.Close()
             Return "Error: " & Err.GetException.StackTrace
         End Try
         Try

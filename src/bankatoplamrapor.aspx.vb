@@ -46,8 +46,7 @@ Public Class bankatoplamrapor
         Try
             ' ReadINI returns a string, so a non-numeric value throws here and DataRefres keeps
             ' its previous value. Seconds become milliseconds, for example 5 becomes 5000.
-            DataRefres = ReadINI("DataRefres", "saniye", System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
-            DataRefres = DataRefres * 1000
+            DataRefres = ReadINI("DataRefres", "saniye", System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini") * 1000
         Catch
         End Try
 
@@ -202,9 +201,11 @@ Public Class bankatoplamrapor
 
     REM LOG KAYIT
     Public Shared Sub logkayit(ByVal log As String)
-        ' Each entry starts on a new line of Log.txt at the site root. This is not wrapped in Try,
-        ' so a write failure propagates to the caller.
-        System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        ' Each entry starts on a new line of Log.txt at the site root. A write failure is ignored.
+        Try
+            System.IO.File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
     REM LOG KAYIT
 

@@ -197,6 +197,9 @@ Public Class caribakiyeraporu
     ''' newline, and the file is created if missing.
     ''' </summary>
     Public Shared Sub logkayit(ByVal log As String)
-        File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        Try
+            File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") + "\Log.txt", Environment.NewLine + log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -380,6 +380,9 @@ Public Class Fiyatdegisimrapor
     Public Shared Sub logkayit(ByVal log As String)
         ' AppendAllText creates Log.txt when it is missing. The newline is written before each
         ' entry, so the file starts with an empty line.
-        File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Try
+            File.AppendAllText(System.Web.HttpContext.Current.Server.MapPath("~") & "\Log.txt", Environment.NewLine & log)
+        Catch
+        End Try
     End Sub
 End Class

@@ -144,6 +144,7 @@ Public Class sys_departmantanimlari
             baglanti.Open()
             If baglanti.State = ConnectionState.Open Then
                 komutcum1.Connection = baglanti
+                komutcum1.Transaction = baglanti.BeginTransaction()
                 komutcum1.CommandText = "USE " & database & " DELETE FROM DEPARTMAN"
                 komutcum1.ExecuteNonQuery()
 
@@ -165,8 +166,9 @@ Public Class sys_departmantanimlari
                     komutcum1.Parameters.AddWithValue("@DEPNO", row("DEPNO").ToString)
                     komutcum1.ExecuteNonQuery()
                 Next
+                komutcum1.Transaction.Commit()
             End If
-        Catch : logkayit("departmanKaydet: " & Err.GetException.StackTrace) : Return "Error: " & Err.GetException.StackTrace : End Try
+        Catch : logkayit("departmanKaydet: " & Err.GetException.StackTrace) : baglanti.Close() : Return "Error: " & Err.GetException.StackTrace : End Try
         Try
             baglanti.Close()
         Catch : End Try
@@ -208,7 +210,7 @@ Public Class sys_departmantanimlari
                     komutcum1.ExecuteNonQuery()
                 Next
             End If
-        Catch : logkayit("departmanKaydetAyar: " & Err.GetException.StackTrace) : Return "Error: " & Err.GetException.StackTrace : End Try
+        Catch : logkayit("departmanKaydetAyar: " & Err.GetException.StackTrace) : baglanti.Close() : Return "Error: " & Err.GetException.StackTrace : End Try
         Try
             baglanti.Close()
         Catch : End Try

@@ -260,6 +260,7 @@ Public Class sys_fatura
             End If
         Catch
             logkayit("kullaniciKaydet: " + Err.GetException().StackTrace())
+            baglanti.Close()
             Return "Error: " + Err.GetException().StackTrace()
         End Try
         Return "ok"

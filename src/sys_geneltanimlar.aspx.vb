@@ -14,7 +14,7 @@ Public Class sys_geneltanimlar
 
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
-    Private Shared dataservispath As String = ""
+    Private Shared dataservispath As String = System.IO.Path.GetDirectoryName(System.IO.Path.GetDirectoryName(HttpContext.Current.Server.MapPath("~"))) + "\DataServer\"
     Public Shared mukstr As String = ""
     Public Function GetVersion() As String
         Dim myAssembly As System.Reflection.Assembly = System.Reflection.Assembly.GetExecutingAssembly()
@@ -33,8 +33,9 @@ Public Class sys_geneltanimlar
     Public Shared Sub WriteINI(ByVal iSection As String, ByVal iKeyName As String, ByVal iNewString As String, ByVal iFileName As String)
         Try
             Dim tmp As String = WritePrivateProfileString(iSection, iKeyName, iNewString, iFileName)
+            If tmp = "0" Then Throw New IOException(iFileName)
         Catch
-
+            Throw
         End Try
 
     End Sub
@@ -202,6 +203,7 @@ Public Class sys_geneltanimlar
 
         Catch : logkayit("geneltanımKaydet: " + Err.GetException.StackTrace)
             donendeger = "Error: " & Err.GetException.StackTrace
+            connect.Close()
             GoTo devam
         End Try
         Try

@@ -240,6 +240,7 @@ Public Class sys_kullanicihesaplari
             baglanti.Open()
             If baglanti.State = ConnectionState.Open Then
                 komut.Connection = baglanti
+                komut.Transaction = baglanti.BeginTransaction()
                 komut.CommandText = "DELETE FROM  " & SQLdatabase & "..KULLANICI"
                 komut.ExecuteNonQuery()
 
@@ -284,11 +285,12 @@ Public Class sys_kullanicihesaplari
                     komut.ExecuteNonQuery()
                 Next
 
-
+                komut.Transaction.Commit()
                 baglanti.Close()
             End If
         Catch ex As Exception
             logkayit("kullaniciKaydet: " & Err.GetException.StackTrace)
+            baglanti.Close()
             Return "Error: " & Err.GetException.StackTrace
         End Try
 

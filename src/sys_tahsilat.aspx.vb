@@ -201,6 +201,7 @@ Public Class sys_tahsilat
             End If
         Catch ex As Exception
             logkayit("kullaniciKaydet: " & Err.GetException().StackTrace)
+            cnInfo.Close()
             Return ("Error: " & Err.GetException().StackTrace)
         End Try
         Return "ok"

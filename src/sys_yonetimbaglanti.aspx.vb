@@ -154,6 +154,7 @@ Public Class sys_yonetimbaglanti
         Catch ex As Exception
             logkayit("dataload: " & Err.GetException.StackTrace)
         End Try
+        SqlConnection.Close()
 
         Try
             logodatatex.Text = logodatabase
@@ -213,7 +214,7 @@ Public Class sys_yonetimbaglanti
                 SqlDtrd = SqlCommand.ExecuteReader
                 While SqlDtrd.Read
                     logofirmatex.Items.Add(SqlDtrd("NR") & "- " & SqlDtrd("NAME"))
-                    If SqlDtrd("DBNAME").ToString <> "" Then
+                    If SqlDtrd("DBNAME").ToString <> "" And (logofirmatex.Items(logofirmatex.Items.Count - 1).Value = firma Or (firma = "" And logofirmatex.Items.Count = 1)) Then
                         WriteINI("SQL", "logodatabase", SqlDtrd("DBNAME").ToString, System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
                     End If
                 End While
@@ -238,6 +239,7 @@ Public Class sys_yonetimbaglanti
         Catch ex As Exception
             logkayit("firmayukle: " & Err.GetException.StackTrace)
         End Try
+        SqlConnection.Close()
     End Sub
     Private Sub logofirmatex_SelectedIndexChanged(sender As Object, e As EventArgs) Handles logofirmatex.SelectedIndexChanged
         Try
@@ -328,6 +330,7 @@ Public Class sys_yonetimbaglanti
         Catch ex As Exception
             logkayit("donemyukle: " & Err.GetException.StackTrace)
         End Try
+        SqlConnection.Close()
     End Sub
 
 
@@ -533,6 +536,7 @@ Public Class sys_yonetimbaglanti
 
 
         End Try
+        sqlcon.Close()
     End Sub
 
     Sub rstdatabaseguncelle1(rcon As SqlClient.SqlConnection)
@@ -573,7 +577,7 @@ Public Class sys_yonetimbaglanti
         End Try
         Try
             sqlcom.Connection = rcon
-            sqlcom.CommandText = "CREATE TABLE [dbo].[DOVIZ]([REF] [int] NULL,[CURTYPE] [smallint] NULL,[CURCODE] [varchar](6) NULL,[CURNAME] [varchar](31) NULL,[CURSYMBOL] [varchar](6) NULL ON [PRIMARY]"
+            sqlcom.CommandText = "CREATE TABLE [dbo].[DOVIZ]([REF] [int] NULL,[CURTYPE] [smallint] NULL,[CURCODE] [varchar](6) NULL,[CURNAME] [varchar](31) NULL,[CURSYMBOL] [varchar](6) NULL) ON [PRIMARY]"
             sqlcom.ExecuteNonQuery()
         Catch
         End Try

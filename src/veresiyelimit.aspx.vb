@@ -488,11 +488,13 @@ Public Class veresiyelimit
             VirgulSayi = 0
         End Try
         Try
-            If NoktaSayi = 1 And VirgulSayi = 1 Then
+            If NoktaSayi >= 1 And VirgulSayi = 1 Then
                 sonuc = Replace(sonuc, ".", "")
                 sonuc = Replace(sonuc, ",", ".")
             ElseIf NoktaSayi = 0 And VirgulSayi = 1 Then
                 sonuc = Replace(sonuc, ",", ".")
+            ElseIf VirgulSayi = 0 And Text.RegularExpressions.Regex.IsMatch(sonuc, "^-?\d{1,3}(\.\d{3})+$") Then
+                sonuc = Replace(sonuc, ".", "")
             Else
             End If
         Catch : sonuc = "0"

@@ -269,18 +269,18 @@ Public Class CariLimitTestleri
             "<ID>" & id & "<ID><onayvalue>" & onay & "<onayvalue><KULLANICI>C7MUDUR<KULLANICI><TALEPTUTAR>" & tutar & "<TALEPTUTAR><CARIREF>" & ref & "<CARIREF>")
 
         ' no risk row yet: the CLRNUMS resource makes one
-        Assert.Equal("ok", karar("1", "6.000,50"))
+        Assert.Equal("ok", karar("1", "1.006.000,50"))
         Dim r = Veri.Tablo(Veri.Rpos, "SELECT DRM, KULLANICI, TALEPTUTAR FROM LIMITTALEP WHERE ID = @p0", id).Rows(0)
         Assert.Equal(1, CInt(r("DRM")))
         Assert.Equal("C7MUDUR", r("KULLANICI").ToString())
-        Assert.Equal(6000.5, CDbl(r("TALEPTUTAR")))
-        Assert.Equal({6000.5}, Riskler(ref))
+        Assert.Equal(1006000.5, CDbl(r("TALEPTUTAR")))
+        Assert.Equal({1006000.5}, Riskler(ref))
         Dim listede = Talepler(t, kod).Single()
         Assert.Equal("1", listede("DRM").ToString())
-        Assert.Equal(6000.5, CDbl(listede("TALEPTUTAR")))
+        Assert.Equal(1006000.5, CDbl(listede("TALEPTUTAR")))
 
         ' decided again: the risk row is updated, not doubled
-        Assert.Equal("ok", karar("2", "7000"))
+        Assert.Equal("ok", karar("2", "7.000"))
         Assert.Equal(2, CInt(Veri.Deger(Veri.Rpos, "SELECT DRM FROM LIMITTALEP WHERE ID = @p0", id)))
         Assert.Equal({7000.0}, Riskler(ref))
     End Sub

@@ -200,6 +200,15 @@ Public Class FiyatKampanyaTestleri
         Assert.Empty(Fiyatlar(m, 2).Rows)
         Assert.Empty(Gecmis(m).Rows)
         Assert.Empty(Gecmis(birimsiz).Rows)
+
+        ' With the database out of reach the save answers with the error.
+        Dim ayar = IO.File.ReadAllText(Uygulama.Ayar)
+        IO.File.WriteAllText(Uygulama.Ayar, ayar.Replace("password=" & Uygulama.AyarOku("SQL", "password"), "password=yanlis"))
+        Try
+            Assert.StartsWith("(Error)", Kaydet(t, Duzenle(satirlar(0), "8", "25", "10")))
+        Finally
+            IO.File.WriteAllText(Uygulama.Ayar, ayar)
+        End Try
     End Sub
 
     <Fact>
@@ -245,16 +254,16 @@ Public Class FiyatKampanyaTestleri
     Public Sub KayitlariAlEskiFiyatGecmisiniAktarir()
         Veri.Hazirla()
         Dim m = YeniMalzeme()
-        Veri.Calistir(Veri.Logo, "INSERT INTO LK_010_PRCLIST (FIRMNR, OFFICECODE, STREF, LISTPRICE, BUYPRICE, OLDLISTPRICE, OLDBUYPRICE, GAINMARGIN, RECDATE) " &
-                      "VALUES (10, 3, @p0, 7.5, 9.25, 7, 9, 23.3, @p1)", m.Ref, New Date(2031, 3, 13, 14, 20, 0))
-        Veri.Calistir(Veri.Logo, "INSERT INTO LK_010_PRCLIST (FIRMNR, OFFICECODE, STREF, LISTPRICE, BUYPRICE, RECDATE) VALUES (10, 3, @p0, 0, 9, @p1)", m.Ref, New Date(2031, 3, 14))
+        Veri.Calistir(Veri.Logo, "INSERT INTO LK_001_PRCLIST (FIRMNR, OFFICECODE, STREF, LISTPRICE, BUYPRICE, OLDLISTPRICE, OLDBUYPRICE, GAINMARGIN, RECDATE) " &
+                      "VALUES (1, 3, @p0, 7.5, 9.25, 7, 9, 23.3, @p1)", m.Ref, New Date(2031, 3, 13, 14, 20, 0))
+        Veri.Calistir(Veri.Logo, "INSERT INTO LK_001_PRCLIST (FIRMNR, OFFICECODE, STREF, LISTPRICE, BUYPRICE, RECDATE) VALUES (1, 3, @p0, 0, 9, @p1)", m.Ref, New Date(2031, 3, 14))
         Dim t As New Tarayici()
         t.Ac(Sayfa)
         Assert.Equal("ok", Kaydet(t, Duzenle(Getir(t, kod:=m.Kod)(0), "6", "10", "6,60")))
 
         Assert.Equal("ok", t.Metot(Sayfa, "KayitlariAl", ""))
         ' The history is replaced by the legacy rows with a purchase price.
-        Assert.Equal(CInt(Veri.Deger(Veri.Logo, "SELECT COUNT(*) FROM LK_010_PRCLIST WHERE LISTPRICE > 0")),
+        Assert.Equal(CInt(Veri.Deger(Veri.Logo, "SELECT COUNT(*) FROM LK_001_PRCLIST WHERE LISTPRICE > 0")),
                      CInt(Veri.Deger(Veri.Rpos, "SELECT COUNT(*) FROM FIYATDEGISIM")))
         Dim r = Gecmis(m).Rows.Cast(Of DataRow).Single()
         Assert.Equal(New Date(2031, 3, 13, 14, 20, 0), CDate(r("TARIH")))
@@ -325,6 +334,13 @@ Public Class FiyatKampanyaTestleri
 
         ' Saved again after editing: the lines are replaced, not added.
         Assert.Equal("ok", KampanyaKaydet(t, kkod, "F6 Bahar 2", KampanyaSatiri(m1, "11"), KampanyaSatiri(m2, "9.5", hediye)))
+        o = duzenle()
+        Assert.Equal("F6 Bahar 2", o("Table")(0)("KACK").ToString())
+        Assert.Equal(2, o("Table1").Count())
+        ' A save that fails on a line answers with the error and leaves the campaign as it was.
+        Dim eksik = KampanyaSatiri(m1, "12")
+        eksik.Remove("STREF")
+        Assert.StartsWith("(Error)", KampanyaKaydet(t, kkod, "F6 Bahar 3", KampanyaSatiri(m2, "9.5"), eksik))
         o = duzenle()
         Assert.Equal("F6 Bahar 2", o("Table")(0)("KACK").ToString())
         Assert.Equal(2, o("Table1").Count())

@@ -93,6 +93,7 @@ Public Class KurulumVeritabaniTestleri
         Assert.Equal(Veri.Rpos, Uygulama.AyarOku("SQL", "database"))
         Assert.Equal("1.0.0.0", CStr(Veri.Deger(Veri.Rpos, "SELECT VERS FROM VERS")))
         Assert.Equal(46, Veri.Tablo(Veri.Rpos, "SELECT * FROM KAMPANYA").Columns.Count)
+        Assert.Equal(5, Veri.Tablo(Veri.Rpos, "SELECT * FROM DOVIZ").Columns.Count)
         Dim kullanicilar = New Tarayici().Metot("sys_kullanicihesaplari.aspx", "kullaniciyukle")
         Assert.Contains("""ADI"":""ADMIN""", kullanicilar)
         Assert.Contains("-1-,-2-,-3-", kullanicilar)

@@ -79,6 +79,9 @@ Public Class PosTestleri
         Assert.Equal("P8 Kasa 800", Satir(yeni, "POSREF", 800)("ACK").ToString())
         Assert.Equal("1", Satir(yeni, "POSREF", 800)("ACTIVE").ToString())
         Assert.Equal("0", Satir(yeni, "POSREF", 801)("ACTIVE").ToString())
+        ' A request without its list fails and leaves the list as it was.
+        Assert.StartsWith("Error", t.Metot(Tanim, "KaydetPoslist", "{}"))
+        Assert.Equal(digerleri + 2, Json(t.Metot(Tanim, "PosListLoad"))("POSACK").Count())
 
         t.Ac(Servis)
         Dim servisListe = Json(t.Metot(Servis, "GetPosList"))("Table")
@@ -140,13 +143,20 @@ Public Class PosTestleri
         Veri.Hazirla()
         Kasa(806, "P8 Kaynak")
         Kasa(807, "P8 Hedef")
+        Kasa(808, "P8 Kaynak 2")
+        Kasa(809, "P8 Hedef 2")
         Kullanicilar(806, 807)
-        Veri.Calistir(Veri.Rpos, "INSERT INTO POSAYAR (POSREF, TIP, VALUE) VALUES (806, 'ambar', '3'), (806, 'isyeri', '1'), (807, 'eski', 'x');
-            INSERT INTO POSUSER (POSREF, USERREF) VALUES (806, 806), (807, 807); UPDATE POSACK SET ACTIVE=0 WHERE POSREF=806")
+        Veri.Calistir(Veri.Rpos, "INSERT INTO POSAYAR (POSREF, TIP, VALUE) VALUES (806, 'ambar', '3'), (806, 'isyeri', '1'), (807, 'eski', 'x'), (808, 'ambar', '5');
+            INSERT INTO POSUSER (POSREF, USERREF) VALUES (806, 806), (807, 807), (808, 807); UPDATE POSACK SET ACTIVE=0 WHERE POSREF=806")
         Dim t As New Tarayici()
         t.Ac(Tanim)
 
-        Assert.Equal("ok", t.Metot(Tanim, "CopyPastePosdata", Liste({"TYPE", "CopyPaste", "CopyPOSREF", "806", "PastePOSREF", "807"})))
+        Assert.Equal("ok", t.Metot(Tanim, "CopyPastePosdata", Liste({"TYPE", "CopyPaste", "CopyPOSREF", "806", "PastePOSREF", "807"},
+                                                                   {"TYPE", "CopyPaste", "CopyPOSREF", "808", "PastePOSREF", "809"})))
+        ' The second copy takes its own source's settings and users only.
+        Dim ikinci = Json(t.Metot(Tanim, "Posyukle", "809"))
+        Assert.Equal({"ambar=5"}, ikinci("POSAYAR").Select(Function(r) r("TIP").ToString() & "=" & r("VALUE").ToString()).ToArray())
+        Assert.Equal({"807"}, ikinci("POSUSER").Select(Function(u) u("USERREF").ToString()).ToArray())
         Dim o = Json(t.Metot(Tanim, "Posyukle", "807"))
         Assert.Equal({"ambar=3", "isyeri=1"}, o("POSAYAR").Select(Function(r) r("TIP").ToString() & "=" & r("VALUE").ToString()).OrderBy(Function(s) s).ToArray())
         Assert.Equal({"806"}, o("POSUSER").Select(Function(u) u("USERREF").ToString()).ToArray())

@@ -346,7 +346,10 @@ Public Class RaporTestleri
             Satir(f, 1, "R5M1", i + 1, 10 * (i + 1))
             Tahsilat(f, zamanlar(i), 500, 1, 3, 10 * (i + 1))
         Next
-        Dim t As New Tarayici()
+        Dim t As New Tarayici(), faturali As New Tarayici()
+        ' A receipt number in one user's address filters that user's list only.
+        faturali.Ac("Fisdokumu.aspx?faturano=R5T1")
+        Assert.Equal({"R5T1"}, Metin(Fisler(faturali, "", 5)("Table2"), True, "FISNO"))
         Assert.Equal({"R5T2", "R5T3"}, Metin(Fisler(t, "", 5, "08:00", "18:30")("Table2"), True, "FISNO"))
         Dim v = Ozet(t, Satistop("", "", 5, "08:00", "18:30"))
         Assert.Equal({2.0, 50.0, 5.0, 50.0}, {v("1"), v("gpt"), v("3"), v("tnk")})

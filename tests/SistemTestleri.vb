@@ -87,6 +87,9 @@ Public Class SistemTestleri
         Dim dep = o("Table2").Single(Function(r) r("GRUPKOD").ToString().StartsWith("S9"))
         Assert.Equal({"2", Etiket, Etiket, "Ö5", "8", "12"},
                      {dep("TURU").ToString(), dep("GRUPKOD").ToString(), dep("OZELKOD").ToString(), dep("OZELKOD5").ToString(), dep("KDV").ToString(), dep("DEPNO").ToString()})
+        ' A request without its list fails and leaves the departments as they were.
+        Assert.StartsWith("Error", t.Metot(sayfa, "Kaydet", "{}"))
+        Assert.Equal(digerleri + 1, Json(t.Metot(sayfa, "yukledata"))("Table2").Count())
 
         ' KaydetAyar keeps one row per TIP: a second save replaces the value.
         AyarIle({"S9DEP", Nothing}, Sub()
@@ -217,6 +220,9 @@ Public Class SistemTestleri
         Dim eskiIni = If(File.Exists(ini), File.ReadAllText(ini), Nothing)
         Dim t As New Tarayici()
         t.Ac(sayfa)
+        ' The save comes first in a new application domain (web.config touched), before any page load there.
+        File.SetLastWriteTimeUtc(Path.Combine(Uygulama.Kok, "src", "web.config"), DateTime.UtcNow)
+        Threading.Thread.Sleep(3000)
         Try
             AyarIle({"objuser", Nothing, "objpasword", Nothing, "objcek", Nothing, "fisnosabloncek", Nothing, "S9GEN", Nothing},
                 Sub()
@@ -352,6 +358,10 @@ Public Class SistemTestleri
         Assert.Equal({"S9 KALAN"}, o("Table").Where(Function(r) CInt(r("ID")) >= 900 AndAlso CInt(r("ID")) <= 999).Select(Function(r) r("ADI").ToString()))
         Assert.Equal(0, CInt(Veri.Deger(Veri.Rpos, "SELECT COUNT(*) FROM KULLANICI WHERE ID=903")))
         AdminVar(o)
+        ' A request without its list fails and leaves the users as they were.
+        Assert.StartsWith("Error", t.Metot(sayfa, "kullaniciKaydet", "{}"))
+        Kullanicilar(t, o)
+        Assert.Equal(digerleri + 1, o("Table").Count())
     End Sub
 
 End Class

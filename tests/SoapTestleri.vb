@@ -87,7 +87,7 @@ Public Class SoapTestleri
         ' A where clause the database refuses comes back as the error, Base64 like a list.
         Dim hata = Coz(Soap("CariKartListele", "CariListesi", "where", "WHERE CL.YOKBOYLEKOLON=1"))
         Assert.StartsWith("<err>", hata)
-        Assert.EndsWith("<err>", hata)
+        Assert.EndsWith("</err>", hata)
     End Sub
 
     <Fact>

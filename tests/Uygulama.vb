@@ -64,6 +64,7 @@ Public Class Tarayici
     Public Function Ac(sayfa As String) As String
         Me.Sayfa = sayfa
         Html = http.GetStringAsync(sayfa).Result
+        http.DefaultRequestHeaders.Referrer = New Uri(http.BaseAddress, sayfa)
         Return Html
     End Function
 

@@ -10,6 +10,7 @@ Namespace System.ServiceProcess
     End Enum
 
     Public Class ServiceController
+        Inherits Global.System.ComponentModel.Component
 
         Public Property ServiceName As String = ""
 

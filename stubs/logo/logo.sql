@@ -294,8 +294,8 @@ CREATE TABLE [dbo].[LV_001_01_BNCARD](
 	[DEFINITION_] [varchar](51) NOT NULL DEFAULT ''
 ) ON [PRIMARY]
 
--- Legacy price history of an add-on, read by Fiyatdegisim.KayitlariAl
-CREATE TABLE [dbo].[LK_010_PRCLIST](
+-- Legacy price history of an add-on for firm 001 (LK_<firm>_PRCLIST), read by Fiyatdegisim.KayitlariAl
+CREATE TABLE [dbo].[LK_001_PRCLIST](
 	[LOGICALREF] [int] IDENTITY(1,1) NOT NULL,
 	[FIRMNR] [smallint] NOT NULL DEFAULT 0,
 	[OFFICECODE] [int] NOT NULL DEFAULT 0,

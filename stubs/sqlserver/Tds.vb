@@ -1,5 +1,6 @@
 ' SQL Server stand-in: the TDS 7.4 side. One TdsConnection a client: PRELOGIN (no encryption), LOGIN7 with
-' SQL authentication, SQL batches, RPC sp_executesql, attention and the pool's reset flag; each batch goes to
+' SQL authentication, SQL batches, RPC sp_executesql, transaction manager requests (begin, commit, rollback),
+' attention and the pool's reset flag; each batch goes to
 ' the engine (Engine.vb) and its outcomes come back as TDS tokens.
 Imports System.Collections.Generic
 Imports System.Globalization
@@ -158,6 +159,7 @@ Public Class TdsConnection
                 Select Case type
                     Case 1 : Batch(msg)
                     Case 3 : Rpc(msg)
+                    Case 14 : TransactionManager(msg)
                     Case 6
                         Dim w As New TokenWriter()
                         WriteDone(w, &HFD, DoneAttn, 0, 0)
@@ -327,6 +329,35 @@ Public Class TdsConnection
         Dim sql = Encoding.Unicode.GetString(p, pos, p.Length - pos)
         Dim w As New TokenWriter()
         WriteOutcomes(w, sql, Nothing, False)
+        SendMessage(w.ToArray())
+    End Sub
+
+    ' SqlTransaction's begin (5), commit (7) and rollback (8), run as the T-SQL statements; the reply names the
+    ' transaction by this connection's id in an ENVCHANGE (8 begun, 9 committed, 10 rolled back).
+    Private Sub TransactionManager(p As Byte())
+        Dim request = BitConverter.ToUInt16(p, SkipAllHeaders(p))
+        Dim sql = If(request = 5, "BEGIN TRANSACTION", If(request = 7, "COMMIT TRANSACTION", If(request = 8, "ROLLBACK TRANSACTION", Nothing)))
+        Dim w As New TokenWriter()
+        Dim hata As Outcome = Nothing
+        If sql Is Nothing Then hata = New Outcome With {.ErrorNumber = 50000, .ErrorMessage = "The SQL Server stand-in does not handle transaction manager request " & request & "."}
+        Try
+            If sql IsNot Nothing Then hata = session.Execute(sql, New List(Of SqlParam), False).FirstOrDefault(Function(o) o.ErrorMessage IsNot Nothing)
+        Catch ex As EngineException
+            hata = New Outcome With {.ErrorNumber = ex.Number, .ErrorMessage = ex.Message}
+        End Try
+        If hata IsNot Nothing Then
+            WriteError(w, hata.ErrorNumber, 16, hata.ErrorMessage)
+            WriteDone(w, &HFD, DoneError, 0, 0)
+        Else
+            Dim id = BitConverter.GetBytes(CLng(spid))
+            w.Byte(&HE3) : w.U16(1 + 1 + 1 + 8) : w.Byte(If(request = 5, 8, request + 2))
+            If request = 5 Then
+                w.Byte(8) : w.Bytes(id) : w.Byte(0)
+            Else
+                w.Byte(0) : w.Byte(8) : w.Bytes(id)
+            End If
+            WriteDone(w, &HFD, 0, 0, 0)
+        End If
         SendMessage(w.ToArray())
     End Sub
 
