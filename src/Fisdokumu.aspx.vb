@@ -12,7 +12,6 @@ Public Class Fisdokumu
 
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
-    Public Shared urlparam_faturano As String = ""
     Public Function GetVersion() As String
         Dim assem As Reflection.Assembly = Reflection.Assembly.GetExecutingAssembly()
         Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(assem.Location)
@@ -20,7 +19,6 @@ Public Class Fisdokumu
     End Function
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         versiyon = GetVersion()
-        urlparam_faturano = Request.QueryString("faturano")
     End Sub
     <WebMethod()>
     Public Shared Function FirstLoad(ByVal data As String) As String
