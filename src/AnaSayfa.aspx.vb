@@ -13,10 +13,6 @@ Imports System.Data.OleDb
 Public Class AnaSayfa
     Inherits System.Web.UI.Page
 
-    ''' <summary>
-    ''' Without Auto, this Declare marshals strings as ANSI, matching the A entry point. The read
-    ''' below uses Auto instead.
-    ''' </summary>
 
 
     ''' <summary>

@@ -3,6 +3,5 @@ Option Explicit On
 
 
 Partial Public Class Cariacikhesaplimit
-Inherits System.Web.UI.Page
 
 End Class

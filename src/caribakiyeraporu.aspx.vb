@@ -18,10 +18,6 @@ Imports System.Runtime.Serialization.Formatters
 ''' </summary>
 Public Class caribakiyeraporu
     Inherits System.Web.UI.Page
-    ''' <summary>
-    ''' Declared Auto, so strings are marshalled as the platform's default character set. The call
-    ''' returns the number of characters copied into the buffer.
-    ''' </summary>
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
     Public Function GetVersion() As String

@@ -18,10 +18,6 @@ Public Class Fiyatdegisimrapor
     End Sub
 
 
-    ''' <summary>
-    ''' The Ansi alias converts strings to the system code page before they reach the file, so
-    ''' values outside that code page do not survive a write.
-    ''' </summary>
 
     ''' <summary>
     ''' This reads the file version of the compiled web assembly, not the assembly version

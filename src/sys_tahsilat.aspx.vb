@@ -1,6 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Data.SqlDataAdapter
-Imports System.Data.SqlDataReader
 Imports System.Data
 Imports System.Web
 Imports System.Reflection

@@ -21,8 +21,6 @@ Public Class sys_yonetimbaglanti
     Public Shared versiyon As String = ""
 
 
-    'WritePrivateProfileString
-    'GetPrivateProfileString
 
     Function GetVersion() As String
         Dim assembly = System.Reflection.Assembly.GetExecutingAssembly()
