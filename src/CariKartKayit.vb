@@ -52,7 +52,7 @@ Public Class CariKartKayit
         Dim gun As String
         Dim ay As String
         Dim sorgu As String = ""
-        Dim jd As String
+        Dim tarih As String
 
         Dim sqlsunucu As String = ReadINI("SQL", "server", System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
         Dim sqluser As String = ReadINI("SQL", "user", System.Web.HttpContext.Current.Server.MapPath("~") & "\setting.ini")
@@ -91,7 +91,7 @@ Public Class CariKartKayit
                 End If
                 gun = Format(Now.Day, "00")
                 ay = Format(Now.Month, "00")
-                jd = gun & "." & ay & "." & Now.Year
+                tarih = gun & "." & ay & "." & Now.Year
 
                 If Split(datasettex, "<LOGICALREF>")(1) = "" Then
                     Try
@@ -116,7 +116,7 @@ Public Class CariKartKayit
                         enyenikayit = Replace(enyenikayit, "<WEBADDR>", "")
                         enyenikayit = Replace(enyenikayit, "<USERNO>", "1")
 
-                        enyenikayit = Replace(enyenikayit, "<TARIH>", jd)
+                        enyenikayit = Replace(enyenikayit, "<TARIH>", tarih)
                         enyenikayit = Replace(enyenikayit, "<SAAT>", Now.Hour)
                         enyenikayit = Replace(enyenikayit, "<DAKIKA>", Now.Minute)
                         enyenikayit = Replace(enyenikayit, "<SANIYE>", Now.Second)

@@ -498,7 +498,7 @@ Public Class Cariacikhesaplimit
 
     Public Shared Function rakamduzelt(rakam As String) As String
         Dim sonuc As String = "0"
-        Dim rakamPosta As Integer = 0
+        Dim rakamNokta As Integer = 0
         Dim rakamVir As Integer = 0
 
         Try
@@ -507,9 +507,9 @@ Public Class Cariacikhesaplimit
         End Try
         Try
             Dim dizi As String() = sonuc.Split(".")
-            rakamPosta = dizi.Length - 1
+            rakamNokta = dizi.Length - 1
         Catch
-            rakamPosta = 0
+            rakamNokta = 0
         End Try
         Try
             Dim dizi As String() = sonuc.Split(",")
@@ -519,10 +519,10 @@ Public Class Cariacikhesaplimit
         End Try
 
         Try
-            If rakamPosta = 1 And rakamVir = 1 Then
+            If rakamNokta = 1 And rakamVir = 1 Then
                 sonuc = Replace(sonuc, ".", "")
                 sonuc = Replace(sonuc, ",", ".")
-            ElseIf rakamPosta = 0 And rakamVir = 1 Then
+            ElseIf rakamNokta = 0 And rakamVir = 1 Then
                 sonuc = Replace(sonuc, ",", ".")
             End If
         Catch
@@ -534,7 +534,7 @@ Public Class Cariacikhesaplimit
     End Function
     Public Shared Function rakamvn(rakam As String) As String
         Dim sonuc As String = "0"
-        Dim rakamPosta As Integer = 0
+        Dim rakamNokta As Integer = 0
         Dim rakamVir As Integer = 0
 
         Try
@@ -543,9 +543,9 @@ Public Class Cariacikhesaplimit
         End Try
         Try
             Dim dizi As String() = sonuc.Split(".")
-            rakamPosta = dizi.Length - 1
+            rakamNokta = dizi.Length - 1
         Catch
-            rakamPosta = 0
+            rakamNokta = 0
         End Try
         Try
             Dim dizi As String() = sonuc.Split(",")
@@ -555,10 +555,10 @@ Public Class Cariacikhesaplimit
         End Try
 
         Try
-            If rakamPosta = 1 And rakamVir = 1 Then
+            If rakamNokta = 1 And rakamVir = 1 Then
                 sonuc = Replace(sonuc, ".", "")
                 sonuc = Replace(sonuc, ",", ".")
-            ElseIf rakamPosta = 0 And rakamVir = 1 Then
+            ElseIf rakamNokta = 0 And rakamVir = 1 Then
                 sonuc = Replace(sonuc, ",", ".")
             End If
         Catch
@@ -570,9 +570,9 @@ Public Class Cariacikhesaplimit
     End Function
     Public Shared Function ReadINI(iSection As String, iKeyName As String, iFileName As String)
         Try
-            Dim red As Integer
+            Dim uzunluk As Integer
             Dim str As New System.Text.StringBuilder(1024)
-            red = GetPrivateProfileString(iSection, iKeyName, "", str, str.Capacity, iFileName)
+            uzunluk = GetPrivateProfileString(iSection, iKeyName, "", str, str.Capacity, iFileName)
             Return str.ToString
         Catch ex As Exception
             Return ""

@@ -1148,7 +1148,7 @@ Public Class Fiyatdegisim
 
     Public Shared Function rakamduzelt(ByVal rakam As String) As String
         rakamduzelt = "0"
-        Dim momlar() As String
+        Dim parcalar() As String
         Dim virgul = 0
         Dim nokta = 0
         Try
@@ -1156,15 +1156,15 @@ Public Class Fiyatdegisim
         Catch
         End Try
         Try
-            momlar = rakamduzelt.Split(".")
-            nokta = momlar.Length - 1
+            parcalar = rakamduzelt.Split(".")
+            nokta = parcalar.Length - 1
         Catch
             nokta = 0
         End Try
 
         Try
-            momlar = rakamduzelt.Split(",")
-            virgul = momlar.Length - 1
+            parcalar = rakamduzelt.Split(",")
+            virgul = parcalar.Length - 1
         Catch
             virgul = 0
         End Try
@@ -1183,7 +1183,7 @@ Public Class Fiyatdegisim
     End Function
     Public Shared Function rakamvn(ByVal rakam As String) As String
         rakamvn = "0"
-        Dim momlar() As String
+        Dim parcalar() As String
         Dim virgul = 0
         Dim nokta = 0
         Try
@@ -1191,15 +1191,15 @@ Public Class Fiyatdegisim
         Catch
         End Try
         Try
-            momlar = rakamvn.Split(".")
-            nokta = momlar.Length - 1
+            parcalar = rakamvn.Split(".")
+            nokta = parcalar.Length - 1
         Catch
             nokta = 0
         End Try
 
         Try
-            momlar = rakamvn.Split(",")
-            virgul = momlar.Length - 1
+            parcalar = rakamvn.Split(",")
+            virgul = parcalar.Length - 1
         Catch
             virgul = 0
         End Try

@@ -380,10 +380,10 @@ Public Class Posservis
 
 
             Dim APP_PATH As String = Web.HttpContext.Current.Server.MapPath("~")
-            Dim bin = System.IO.Path.GetDirectoryName(APP_PATH)
-            Dim bina = System.IO.Path.GetDirectoryName(bin)
+            Dim updir = System.IO.Path.GetDirectoryName(APP_PATH)
+            Dim updir2 = System.IO.Path.GetDirectoryName(updir)
 
-            Dim ApplicationPath As String = bina & "\DataServer\"
+            Dim ApplicationPath As String = updir2 & "\DataServer\"
 
             WriteINI("GunlukFis", "tarih", Now.ToShortDateString, ApplicationPath & "\aynigunfisaktar.ini")
 

@@ -118,10 +118,10 @@ Public Class SatisRaporu
             Dim where As String = ""
             Dim wheremin1 As String = ""
             Dim whereselect As String = " ORDER BY SUM(DET.MIKTAR) DESC "
-            Dim G1 = ""
-            Dim G2 = ""
-            Dim G3 = ""
-            Dim G4 = ""
+            Dim tarih1_val = ""
+            Dim time1_val = ""
+            Dim tarih2_val = ""
+            Dim time2_val = ""
             Dim topselect = ""
             Dim turselect = ""
 
@@ -129,22 +129,22 @@ Public Class SatisRaporu
                 ' The value is the text between the first and second occurrence of the tag, or up
                 ' to the end if the tag appears once. For example, "a<tarih1_val>X<tarih1_val>b"
                 ' gives "X". If the tag is absent, index 1 throws and the value stays "".
-                G1 = Split(data, "<tarih1_val>")(1)
+                tarih1_val = Split(data, "<tarih1_val>")(1)
             Catch
 
             End Try
             Try
-                G2 = Split(data, "<time1_val>")(1)
+                time1_val = Split(data, "<time1_val>")(1)
             Catch
 
             End Try
             Try
-                G3 = Split(data, "<tarih2_val>")(1)
+                tarih2_val = Split(data, "<tarih2_val>")(1)
             Catch
 
             End Try
             Try
-                G4 = Split(data, "<time2_val>")(1)
+                time2_val = Split(data, "<time2_val>")(1)
             Catch
 
             End Try
@@ -181,11 +181,11 @@ Public Class SatisRaporu
 
             ' The date filter applies only when all four parts are non-empty; otherwise every date
             ' is included. Both bounds are inclusive.
-            If Not G1 = "" And Not G2 = "" And Not G3 = "" And Not G4 = "" Then
+            If Not tarih1_val = "" And Not time1_val = "" And Not tarih2_val = "" And Not time2_val = "" Then
                 where += " AND (TARIH >= @tarih1 AND TARIH <= @tarih2)"
                 ' Date and time are joined with one space, e.g. "D" and "T" give "D T".
-                DBsqlcommand1.Parameters.AddWithValue("@tarih1", G1 + " " + G2)
-                DBsqlcommand1.Parameters.AddWithValue("@tarih2", G3 + " " + G4)
+                DBsqlcommand1.Parameters.AddWithValue("@tarih1", tarih1_val + " " + time1_val)
+                DBsqlcommand1.Parameters.AddWithValue("@tarih2", tarih2_val + " " + time2_val)
             End If
 
 
@@ -252,30 +252,30 @@ Public Class SatisRaporu
             Dim where As String = ""
             Dim wheremin1 As String = ""
 
-            Dim G1 = ""
-            Dim G2 = ""
-            Dim G3 = ""
-            Dim G4 = ""
+            Dim tarih1_val = ""
+            Dim time1_val = ""
+            Dim tarih2_val = ""
+            Dim time2_val = ""
             Dim MREF = ""
 
 
             Try
-                G1 = Split(data, "<tarih1_val>")(1)
+                tarih1_val = Split(data, "<tarih1_val>")(1)
             Catch
 
             End Try
             Try
-                G2 = Split(data, "<time1_val>")(1)
+                time1_val = Split(data, "<time1_val>")(1)
             Catch
 
             End Try
             Try
-                G3 = Split(data, "<tarih2_val>")(1)
+                tarih2_val = Split(data, "<tarih2_val>")(1)
             Catch
 
             End Try
             Try
-                G4 = Split(data, "<time2_val>")(1)
+                time2_val = Split(data, "<time2_val>")(1)
             Catch
 
             End Try
@@ -287,10 +287,10 @@ Public Class SatisRaporu
             End Try
 
 
-            If Not G1 = "" And Not G2 = "" And Not G3 = "" And Not G4 = "" Then
+            If Not tarih1_val = "" And Not time1_val = "" And Not tarih2_val = "" And Not time2_val = "" Then
                 where += " AND (TARIH >= @tarih1 AND TARIH <= @tarih2)"
-                DBsqlcommand1.Parameters.AddWithValue("@tarih1", G1 + " " + G2)
-                DBsqlcommand1.Parameters.AddWithValue("@tarih2", G3 + " " + G4)
+                DBsqlcommand1.Parameters.AddWithValue("@tarih1", tarih1_val + " " + time1_val)
+                DBsqlcommand1.Parameters.AddWithValue("@tarih2", tarih2_val + " " + time2_val)
             End If
 
             DBsqlcommand1.Connection = DBsqlconnection1

@@ -20,10 +20,10 @@ Public Class sys_poskasatanimlari
 
     Public Shared Function ReadINI(ByVal iSection As String, ByVal iKeyName As String, ByVal iFileName As String)
         Try
-            Dim SERVER As New StringBuilder(1024)
+            Dim sb As New StringBuilder(1024)
             Dim temp As String = ""
-            Dim i As Integer = GetPrivateProfileString(iSection, iKeyName, temp, SERVER, SERVER.Capacity, iFileName)
-            Return SERVER.ToString
+            Dim i As Integer = GetPrivateProfileString(iSection, iKeyName, temp, sb, sb.Capacity, iFileName)
+            Return sb.ToString
         Catch ex As Exception
             Return ""
         End Try
@@ -62,8 +62,8 @@ Public Class sys_poskasatanimlari
     End Function
     Protected Sub Page_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
         versiyon = GetVersion()
-        Dim currrgdir As String = HttpContext.Current.Server.MapPath("~")
-        Dim updir As String = Path.GetDirectoryName(currrgdir)
+        Dim currentdir As String = HttpContext.Current.Server.MapPath("~")
+        Dim updir As String = Path.GetDirectoryName(currentdir)
         Dim updir2 As String = Path.GetDirectoryName(updir)
         dataservispath = updir2 & "\DataServer\"
     End Sub

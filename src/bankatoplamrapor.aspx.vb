@@ -74,10 +74,9 @@ Public Class bankatoplamrapor
             Dim ds As New DataSet()
             Dim ssql As String = ""
             Dim tarih As String = ""
-            Dim TOPLAMADETTARIH1 As String = ""
             Dim tarih1 As String = ""
-            Dim TOPLAMADETTARIH2 As String = ""
             Dim time1 As String = ""
+            Dim tarih2 As String = ""
             Dim time2 As String = ""
             Dim where_date As String = ""
 
@@ -85,16 +84,16 @@ Public Class bankatoplamrapor
                 ' Split(...)(1) takes the text after the first tag, up to its next occurrence or
                 ' the end. If any tag is missing, the index throws and no date filter is added, so
                 ' every matching row is summed.
-                TOPLAMADETTARIH1 = Split(data, "<satistop_tarih1_val>")(1)
-                tarih1 = Split(data, "<satistop_time1_val>")(1)
-                TOPLAMADETTARIH2 = Split(data, "<satistop_tarih2_val>")(1)
+                tarih1 = Split(data, "<satistop_tarih1_val>")(1)
+                time1 = Split(data, "<satistop_time1_val>")(1)
+                tarih2 = Split(data, "<satistop_tarih2_val>")(1)
                 time2 = Split(data, "<satistop_time2_val>")(1)
                 ' The range is applied only when all four parts are non-empty, and both parameters
                 ' are added together.
-                If Not TOPLAMADETTARIH1 = "" And Not tarih1 = "" And Not TOPLAMADETTARIH2 = "" And Not time2 = "" Then
+                If Not tarih1 = "" And Not time1 = "" And Not tarih2 = "" And Not time2 = "" Then
                     where_date = where_date & " AND (TARIH >= @tarihbas AND TARIH <= @tarihbit)"
-                    Command.Parameters.AddWithValue("@tarihbas", TOPLAMADETTARIH1 & " " & tarih1)
-                    Command.Parameters.AddWithValue("@tarihbit", TOPLAMADETTARIH2 & " " & time2)
+                    Command.Parameters.AddWithValue("@tarihbas", tarih1 & " " & time1)
+                    Command.Parameters.AddWithValue("@tarihbit", tarih2 & " " & time2)
                 End If
             Catch
             End Try
@@ -180,8 +179,8 @@ Public Class bankatoplamrapor
             ' Values longer than the 1024-character buffer are cut off. A missing key returns the
             ' empty default.
             Dim lpBuffer As Text.StringBuilder = New Text.StringBuilder(1024)
-            Dim min As String = ""
-            lpLen = GetPrivateProfileString(iSection, iKeyName, min, lpBuffer, lpBuffer.Capacity, iFileName)
+            Dim lpDefault As String = ""
+            lpLen = GetPrivateProfileString(iSection, iKeyName, lpDefault, lpBuffer, lpBuffer.Capacity, iFileName)
             Return lpBuffer.ToString()
             REM Restituisce un valore del file .INI richiesto      
         Catch ex As Exception

@@ -25,8 +25,8 @@ Public Class sys_departmantanimlari
     Public Shared Function ReadINI(ByVal iSection As String, ByVal iKeyName As String, ByVal iFileName As String)
         Try
             Dim sRtn As New StringBuilder(1024)
-            Dim withBlock As Integer
-            withBlock = GetPrivateProfileString(iSection, iKeyName, "", sRtn, sRtn.Capacity, iFileName)
+            Dim iLen As Integer
+            iLen = GetPrivateProfileString(iSection, iKeyName, "", sRtn, sRtn.Capacity, iFileName)
             Return sRtn.ToString
         Catch ex As Exception
             Return ""

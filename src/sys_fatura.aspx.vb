@@ -101,7 +101,7 @@ Public Class sys_fatura
         Dim udonem As String = ReadINI("SQL", "donem", HttpContext.Current.Server.MapPath("~") + "\setting.ini")
         Dim dset As New DataSet
 
-        Dim varsayilanilktarih As String = ""
+        Dim where_Clause As String = ""
         Dim tarih1 As String = ""
         Dim time1 As String = ""
         Dim tarih2 As String = ""
@@ -120,21 +120,21 @@ Public Class sys_fatura
             cariref = Split(data, "<caritex_val>")(1)
 
             If tarih1 <> "" And time1 <> "" And tarih2 <> "" And time2 <> "" Then
-                varsayilanilktarih &= " AND (TARIH >= @tarih1 AND TARIH <= @tarih2)"
+                where_Clause &= " AND (TARIH >= @tarih1 AND TARIH <= @tarih2)"
             End If
 
             If drmselect = "1" Then
-                varsayilanilktarih &= " AND DRM ='1'"
+                where_Clause &= " AND DRM ='1'"
             ElseIf drmselect = "0" Then
-                varsayilanilktarih &= " AND DRM <>'1'"
+                where_Clause &= " AND DRM <>'1'"
             End If
 
             If fisno <> "" Then
-                varsayilanilktarih &= " AND FISNO LIKE '%' + @fisno + '%'"
+                where_Clause &= " AND FISNO LIKE '%' + @fisno + '%'"
             End If
 
             If cariref <> "" Then
-                varsayilanilktarih &= " AND (CKOD LIKE '%' + @cariref + '%' OR UNVAN LIKE '%' + @cariref + '%')"
+                where_Clause &= " AND (CKOD LIKE '%' + @cariref + '%' OR UNVAN LIKE '%' + @cariref + '%')"
             End If
         Catch
         End Try
@@ -153,7 +153,7 @@ Public Class sys_fatura
                 cmdd.CommandText = "USE " + usqldatabase + " SELECT *,
                                                         TARIH_=CONVERT(varchar,TARIH,104),
                                                         SAAT_=CONVERT(varchar,TARIH,8)
-                                                        FROM FATFIS WHERE ID>0 " + varsayilanilktarih + " ORDER BY ID ASC"
+                                                        FROM FATFIS WHERE ID>0 " + where_Clause + " ORDER BY ID ASC"
                 cmdd.Parameters.AddWithValue("@tarih1", tarih1 + " " + time1)
                 cmdd.Parameters.AddWithValue("@tarih2", tarih2 + " " + time2)
                 cmdd.Parameters.AddWithValue("@fisno", fisno)

@@ -206,16 +206,16 @@ Public Class sys_tahsilat
     End Function
     Shared Function sifrele(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim SKey As String = String.Empty
+        Dim kaynak As String = String.Empty
         Dim PBNo As String = String.Empty
-        Dim PBName As String = String.Empty
-        SKey = tex
-        PBName = "ENCRYPTION_KEY_PLACEHOLDER"
+        Dim anahtar As String = String.Empty
+        kaynak = tex
+        anahtar = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael
         zyzt.Encoding = zyzt.EncodingType.BASE_64
-        zyzt.Key = PBName
+        zyzt.Key = anahtar
 
-        If zyzt.EncryptString(SKey) = True Then
+        If zyzt.EncryptString(kaynak) = True Then
             Dim encrypted As String = zyzt.Content
             sifrele = encrypted
         Else
@@ -225,13 +225,13 @@ Public Class sys_tahsilat
     End Function
     Shared Function sifrecoz(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim SKey As String = String.Empty
+        Dim kaynak As String = String.Empty
         Dim PBNo As String = String.Empty
-        Dim PBName As String = String.Empty
-        PBName = "ENCRYPTION_KEY_PLACEHOLDER"
+        Dim anahtar As String = String.Empty
+        anahtar = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael
         zyzt.Encoding = zyzt.EncodingType.BASE_64
-        zyzt.Key = PBName
+        zyzt.Key = anahtar
         zyzt.Content = tex
 
         If zyzt.DecryptString() = True Then

@@ -83,8 +83,8 @@ Public Class veresiyelimit
                                         TARIH = CONVERT(varchar,LMT.TARIH,104) + ' ' + CONVERT(varchar,LMT.TARIH,8),
                                         CARIBAKIYE=ISNULL((SELECT CASE when  SUM (GNCLTOT.DEBIT) > SUM (GNCLTOT.CREDIT) THEN CONVERT(VARCHAR(20),CONVERT(MONEY,SUM(GNCLTOT.DEBIT) - SUM(GNCLTOT.CREDIT))) + ' (B)' when  SUM (GNCLTOT.DEBIT) < SUM (GNCLTOT.CREDIT) THEN CONVERT(VARCHAR(20),CONVERT(MONEY,SUM (GNCLTOT.CREDIT) - SUM (GNCLTOT.DEBIT))) + ' (A)'  ELSE '0' END FROM " & sqllogoveritabani & ".." & sqllogofirmadonemliwiewlistesorgulama & "_GNTOTCL GNCLTOT WITH(NOLOCK) WHERE (GNCLTOT.CARDREF =LMT.CARIREF) AND (GNCLTOT.TOTTYP = 1) GROUP BY  GNCLTOT.CARDREF, GNCLTOT.TOTTYP),'0') 
                                         FROM " & sqlveritaban & "..LIMITTALEP LMT"
-            Dim dataReader_fatura = New SqlDataAdapter(command_sql.CommandText, connection_sql)
-            dataReader_fatura.Fill(dst)
+            Dim da = New SqlDataAdapter(command_sql.CommandText, connection_sql)
+            da.Fill(dst)
 
             For Each dtr As DataRow In dst.Tables("Table").Rows
                 command_sql.Connection = connection_sql
@@ -330,9 +330,9 @@ Public Class veresiyelimit
                                 FROM " & sqllogoveritabani & ".." & sqllogofirmalistesorgulama & "_CLCARD CL WITH(NOLOCK) 
                                 WHERE CL.CARDTYPE<>'22' AND CL.ACTIVE='0' " & uzsart & " ORDER BY CL.LOGICALREF ASC"
 
-            Dim dataReader_fatura = New SqlDataAdapter(command_sql.CommandText, connection_sql)
-            dataReader_fatura.SelectCommand.Parameters.AddWithValue("@filtre", filtreaciklama)
-            dataReader_fatura.Fill(dst)
+            Dim da = New SqlDataAdapter(command_sql.CommandText, connection_sql)
+            da.SelectCommand.Parameters.AddWithValue("@filtre", filtreaciklama)
+            da.Fill(dst)
 
             Dim Png_Json As String = JsonConvert.SerializeObject(dst)
             result = Png_Json
