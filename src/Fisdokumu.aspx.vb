@@ -260,8 +260,8 @@ Public Class Fisdokumu
         Catch
         End Try
         Try
-            vn_rakam = Replace(vn_rakam, ".", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary)
-            vn_rakam = Replace(vn_rakam, ",", ".", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary)
+            vn_rakam = Replace(vn_rakam, ".", "")
+            vn_rakam = Replace(vn_rakam, ",", ".")
         Catch
             vn_rakam = "0"
         End Try

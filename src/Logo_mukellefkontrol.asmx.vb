@@ -62,7 +62,7 @@ Public Class Logo_mukellefkontrol
 
         Try
 
-            System.Net.ServicePointManager.SecurityProtocol = CType((System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls), System.Net.SecurityProtocolType)
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12 Or System.Net.SecurityProtocolType.Tls11 Or System.Net.SecurityProtocolType.Tls
 
             Dim args(3) As String
             args(0) = "VKN=" & VKN

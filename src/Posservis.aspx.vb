@@ -167,7 +167,7 @@ Public Class Posservis
 
 
     Private Shared Sub scClient2_MessageReceived(sender As Object, e As WebSocket4Net.MessageReceivedEventArgs) Handles scClient2.MessageReceived
-        GuncellemeKontrolJsonData = e.Message.ToString
+        GuncellemeKontrolJsonData = e.Message
     End Sub
 
     <System.Web.Services.WebMethod()>

@@ -54,7 +54,7 @@ Public Class sys_poskasatanimlari
             donusturulen = "0"
         End Try
         Try
-            If Double.IsNaN(CDbl(donusturulen)) = True Or Double.IsInfinity(CDbl(donusturulen)) = True Then donusturulen = CStr(0)
+            If Double.IsNaN(CDbl(donusturulen)) = True Or Double.IsInfinity(CDbl(donusturulen)) = True Then donusturulen = "0"
         Catch ex As Exception
             donusturulen = "0"
         End Try
@@ -552,15 +552,12 @@ Public Class sys_poskasatanimlari
 
     Public Shared Function sifrele(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim filename As String = String.Empty
-        Dim expression As String = String.Empty
         Dim key As String = String.Empty
-        filename = tex
         key = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael
         zyzt.Encoding = zyzt.EncodingType.BASE_64
         zyzt.Key = key
-        If zyzt.EncryptString(filename) = True Then
+        If zyzt.EncryptString(tex) = True Then
             sifrele = zyzt.Content
         Else
             sifrele = ""
@@ -570,8 +567,6 @@ Public Class sys_poskasatanimlari
 
     Public Shared Function sifrecoz(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim filename As String = String.Empty
-        Dim expression As String = String.Empty
         Dim key As String = String.Empty
         key = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael

@@ -15,7 +15,7 @@ Public Class bankatoplamrapor
     Public Shared DataRefres As Integer = 0
     Public Shared versiyon As String = ""
 
-    Public Function GetVersion() As [String]
+    Public Function GetVersion() As String
         Dim a As Assembly = Assembly.GetExecutingAssembly()
         Dim fvi As FileVersionInfo = FileVersionInfo.GetVersionInfo(a.Location)
         Return fvi.FileVersion

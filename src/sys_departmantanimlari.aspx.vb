@@ -60,7 +60,7 @@ Public Class sys_departmantanimlari
         Catch : sonrakam = "0" : End Try
         Try
             If Double.IsNaN(CType(sonrakam, Double)) Or Double.IsInfinity(CType(sonrakam, Double)) Then
-                sonrakam = CStr(0)
+                sonrakam = "0"
             End If
         Catch ex As Exception
             sonrakam = "0"

@@ -17,8 +17,7 @@ Public Class sys_tahsilat
     Function GetVersion() As String
         Dim assembly As Assembly = Assembly.GetExecutingAssembly()
         Dim fileVersion As FileVersionInfo = FileVersionInfo.GetVersionInfo(assembly.Location)
-        Dim versionNumber As String = fileVersion.FileVersion
-        Return versionNumber
+        Return fileVersion.FileVersion
     End Function
     Public Shared Function ReadINI(ByVal iSection As String, ByVal iKeyName As String, ByVal iFileName As String)
         Try
@@ -206,18 +205,14 @@ Public Class sys_tahsilat
     End Function
     Shared Function sifrele(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim kaynak As String = String.Empty
-        Dim PBNo As String = String.Empty
         Dim anahtar As String = String.Empty
-        kaynak = tex
         anahtar = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael
         zyzt.Encoding = zyzt.EncodingType.BASE_64
         zyzt.Key = anahtar
 
-        If zyzt.EncryptString(kaynak) = True Then
-            Dim encrypted As String = zyzt.Content
-            sifrele = encrypted
+        If zyzt.EncryptString(tex) = True Then
+            sifrele = zyzt.Content
         Else
             sifrele = ""
         End If
@@ -225,8 +220,6 @@ Public Class sys_tahsilat
     End Function
     Shared Function sifrecoz(ByVal tex As String) As String
         If tex = "" Then Return ""
-        Dim kaynak As String = String.Empty
-        Dim PBNo As String = String.Empty
         Dim anahtar As String = String.Empty
         anahtar = "ENCRYPTION_KEY_PLACEHOLDER"
         zyzt.EncryptionAlgorithm = zyzt.Algorithm.Rijndael
@@ -235,8 +228,7 @@ Public Class sys_tahsilat
         zyzt.Content = tex
 
         If zyzt.DecryptString() = True Then
-            Dim decrpyed As String = zyzt.Content
-            sifrecoz = decrpyed
+            sifrecoz = zyzt.Content
         Else
             sifrecoz = ""
         End If

@@ -111,8 +111,7 @@ Public Class veresiyelimit
 
             Next
             dst.AcceptChanges()
-            Dim Png_Json As String = JsonConvert.SerializeObject(dst)
-            result = Png_Json
+            result = JsonConvert.SerializeObject(dst)
         Catch ex As Exception
 
             logkayit("(Error): " & Err.Description)
@@ -334,8 +333,7 @@ Public Class veresiyelimit
             da.SelectCommand.Parameters.AddWithValue("@filtre", filtreaciklama)
             da.Fill(dst)
 
-            Dim Png_Json As String = JsonConvert.SerializeObject(dst)
-            result = Png_Json
+            result = JsonConvert.SerializeObject(dst)
         Catch ex As Exception
 
             logkayit("(Error): " & Err.Description & Environment.NewLine & Err.GetException.StackTrace)
